@@ -428,7 +428,7 @@ Partial Public Class frmMain
         EEQCmd(1) = &H57        'W
         EEQCmd(2) = &H31        'Address
         EEQCmd(3) = z           'Placeholder
-        EEQCmd(4) = Day(Today) 'Placeholder
+        EEQCmd(4) = DateAndTime.Day(Today) 'Placeholder
         EEQCmd(5) = 0           'Placeholder
         EEQCmd(6) = &H49        'I
         EEQCmd(7) = 10          'Line Feed

@@ -18,9 +18,6 @@ Partial Public Class frmMain
     Friend WithEvents Label13 As System.Windows.Forms.Label
     Friend WithEvents Label16 As System.Windows.Forms.Label
 
-    'Allows us to get our windows username to display 
-    Declare Function GetUserName Lib "advapi32.dll" Alias "GetUserNameA" (ByVal lpBuffer As String, ByRef nsize As Integer) As Integer
-
     'init class level variables
     Dim myPort As Array                             'COM1,COM2 etc. to store all available ports
     ''' <summary>
