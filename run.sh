@@ -14,7 +14,7 @@ trap 'kill $pids 2>/dev/null' EXIT
 while [ ! -e /dev/ttyUSB0 ] || [ ! -e $WUXGASW_BOARD ]; do sleep 0.1; done
 export LD_PRELOAD="$PWD/stubs/bin/libptyshim.so"
 if [ "$1" = test ]; then
-    dotnet test tests
+    dotnet test tests --logger "console;verbosity=normal" "${@:2}"
 else
     dotnet build -v q src && dotnet build -v q stubs/Board
     mono stubs/Board/bin/Debug/net48/Board.exe $WUXGASW_BOARD &

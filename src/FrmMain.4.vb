@@ -570,7 +570,7 @@ Partial Public Class frmMain
         If AccessingSerialPort Then Exit Sub
         If Not IsProductSelected() Then Exit Sub
         Dim TempInt As Integer
-        TempInt = scrlBRT2.Value
+        TempInt = e.NewValue
         AccessingSerialPort = True
         ' Register 20 is written and then read back, so the register grid shows what the device
         ' holds rather than what the slider asked for.
@@ -586,7 +586,7 @@ Partial Public Class frmMain
         If AccessingSerialPort Then Exit Sub
         If Not IsProductSelected() Then Exit Sub
         Dim TempInt As Integer
-        TempInt = scrlBRT1.Value
+        TempInt = e.NewValue
         AccessingSerialPort = True
         Call WriteRegister(19, TempInt)
         txtBoxArray(19).Text = ReadRegister(19)

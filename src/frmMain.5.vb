@@ -67,7 +67,7 @@ Partial Public Class frmMain
         SerialPort1.DiscardInBuffer()
 
         ' Header is 0, high byte, low byte, &H40. Example: address 64 gives 0, 0, 64, &H40. Btldr
-        ' is read at indexes 0 to 128, so it needs at least 129 entries.
+        ' is read at indexes 0 to 127, so it needs 128 entries.
         For address = 0 To 64 Step 64
             Dim Rsp As String
             With SerialPort1
@@ -92,9 +92,8 @@ Partial Public Class frmMain
                 System.Threading.Thread.Sleep(160)
                 Msgs.Text = "loading Bootloader at Address: " & Hex & vbCrLf
 
-                ' The loop is inclusive, so 65 bytes go out per packet. The last byte is the first
-                ' byte of the next 64-byte step.
-                For i As Integer = 0 To 64
+                ' 64 bytes go out per packet.
+                For i As Integer = 0 To 63
                     W(0) = Btldr(address + i)
                     SerialPort1.Write(W, 0, 1)
                 Next
@@ -148,8 +147,8 @@ Partial Public Class frmMain
                 eraseN = 16 ' 4 blocks consist of 16 sub-blocks of 1024 bytes = 64bytes x 16 sub-blocks
             End If
             eraseSector = False
-            ' The check covers 65 bytes, the same span the send loop below writes.
-            For i As Integer = 0 To 64
+            ' The check covers 64 bytes, the same span the send loop below writes.
+            For i As Integer = 0 To 63
                 If mem(address + i) <> &HFF Then
                     eraseSector = True
                     Exit For
@@ -190,8 +189,8 @@ Partial Public Class frmMain
 
                     Msgs.Text = "Loading NEW code at Address: " & Hex & vbCrLf
 
-                    ' 65 bytes per packet, as in eraseFlash.
-                    For i As Integer = 0 To 64
+                    ' 64 bytes per packet, as in eraseFlash.
+                    For i As Integer = 0 To 63
                         W(0) = mem(address + i)
                         SerialPort1.Write(W, 0, 1)
                     Next
@@ -378,11 +377,11 @@ Partial Public Class frmMain
                 ' Type 2 records are accepted and ignored.
                 Case 2
                 Case 4 ' Extended linear address record.
-                    ' Starts with 2 bytes of data (ignored.)
+                    ' Starts with 2 bytes of data.
                     If byte_count <> 2 Then GoTo BadInputFile
-                    ' The two data bytes are taken low byte first and are not shifted. Data "0001"
-                    ' gives an offset of &H100.
-                    mem_upper = Val("&h" & Mid$(txt, 3, 2) & Mid$(txt, 1, 2))
+                    ' The two data bytes are the upper 16 bits of the address. Data "0001" gives
+                    ' an offset of &H10000.
+                    mem_upper = Hex2Dec(Mid$(txt, 1, 4)) * &H10000
             End Select
         Loop
 

@@ -9,14 +9,15 @@ Public Module Ui
     Public Messages As New List(Of String)
     Public Answer As DialogResult = DialogResult.OK
     Public Form As frmMain
-    Private Marshal As Control
+    Private ReadOnly Pending As New Queue(Of Action)
     Private ReadOnly Started As New Threading.ManualResetEvent(False)
 
     ''' <summary>
-    ''' A new frmMain, shown, with the one before it disposed (which closes its port).
+    ''' A new frmMain, shown, as a new run of the program: the one before it is disposed and its
+    ''' port closed (Mono's Dispose leaves it open).
     ''' </summary>
     Public Function Start() As frmMain
-        If Marshal Is Nothing Then
+        If Device Is Nothing Then
             Device = New Stubs.Board(Environment.GetEnvironmentVariable("WUXGASW_BOARD"))
             Dim BoardThread As New Threading.Thread(AddressOf Device.Run)
             BoardThread.IsBackground = True
@@ -31,7 +32,10 @@ Public Module Ui
         Answer = DialogResult.OK
         Messages.Clear()
         Run(Sub()
-                If Form IsNot Nothing Then Form.Dispose()
+                If Form IsNot Nothing Then
+                    Form.SerialPort1.Close()
+                    Form.Dispose()
+                End If
                 Form = New frmMain()
                 Form.Show()
             End Sub)
@@ -47,8 +51,24 @@ Public Module Ui
         Return Form
     End Function
 
+    ''' <summary>
+    ''' Runs the action on the UI thread from the top of its message loop, and waits for it.
+    ''' </summary>
     Public Sub Run(ByVal Action As Action)
-        Marshal.Invoke(Action)
+        Dim Done As New Threading.ManualResetEvent(False)
+        Dim Failure As Exception = Nothing
+        SyncLock Pending
+            Pending.Enqueue(Sub()
+                                Try
+                                    Action()
+                                Catch ex As Exception
+                                    Failure = ex
+                                End Try
+                                Done.Set()
+                            End Sub)
+        End SyncLock
+        Done.WaitOne()
+        If Failure IsNot Nothing Then Runtime.ExceptionServices.ExceptionDispatchInfo.Capture(Failure).Throw()
     End Sub
 
     Public Sub Click(ByVal Button As Button)
@@ -56,15 +76,30 @@ Public Module Ui
     End Sub
 
     Private Sub RunUi()
-        Marshal = New Control()
-        Marshal.CreateControl()
-        Dim Handle = Marshal.Handle
+        Dim Driver As New Timer()
+        Driver.Interval = 10
+        AddHandler Driver.Tick, AddressOf RunPending
+        Driver.Start()
         Dim Answerer As New Timer()
         Answerer.Interval = 100
         AddHandler Answerer.Tick, AddressOf AnswerDialogs
         Answerer.Start()
         Started.Set()
         Application.Run()
+    End Sub
+
+    ''' <summary>
+    ''' An action is run only from the top of the loop: run inside the Tick of the form's tmr100ms
+    ''' (which calls DoEvents), it would hold that timer, which Mono does not fire again while its
+    ''' Tick runs, and with it the program's reply timeouts.
+    ''' </summary>
+    Private Sub RunPending(ByVal sender As Object, ByVal e As EventArgs)
+        If New Diagnostics.StackTrace().GetFrames().Count(Function(f) f.GetMethod().Name = "FireTick") > 1 Then Return
+        Dim Action As Action = Nothing
+        SyncLock Pending
+            If Pending.Count > 0 Then Action = Pending.Dequeue()
+        End SyncLock
+        If Action IsNot Nothing Then Action()
     End Sub
 
     Private Sub AnswerDialogs(ByVal sender As Object, ByVal e As EventArgs)
