@@ -8,6 +8,7 @@ mkdir -p stubs/bin
 gcc -shared -fPIC -o stubs/bin/libadvapi32.so stubs/advapi32.c
 gcc -shared -fPIC -o stubs/bin/libptyshim.so stubs/ptyshim.c -ldl
 export LD_LIBRARY_PATH="$PWD/stubs/bin" MONO_IOMAP=all WUXGASW_BOARD=/tmp/wuxgasw-board
+rm -f /dev/ttyUSB0 $WUXGASW_BOARD
 socat pty,raw,echo=0,link=/dev/ttyUSB0 pty,raw,echo=0,link=$WUXGASW_BOARD &
 pids=$!
 trap 'kill $pids 2>/dev/null' EXIT

@@ -13,7 +13,8 @@ Public Class BootLoaderTests
         Return Filespec
     End Function
 
-    Private ReadOnly Low As Byte() = Enumerable.Range(1, 16).Select(Function(i) CByte(i)).ToArray()
+    'Spans two 64-byte packets; the 00h at 100h would be read as a header after a 65-byte packet
+    Private ReadOnly Low As Byte() = Enumerable.Range(0, 32).Select(Function(i) CByte(i Mod 16)).ToArray()
     Private ReadOnly High As Byte() = {&HDE, &HAD, &HBE, &HEF}
 
     Private Sub Program(ByVal Form As frmMain, ByVal Filespec As String)
@@ -28,12 +29,12 @@ Public Class BootLoaderTests
     Public Sub ProgramWritesTheHexFileThroughTheBootloader()
         Dim Form = Ui.StartOnPort()
         Dim Writes = Device.Writes
-        Dim Filespec = HexFile("wuxgasw-program", Record(&HC0, 0, Low), Record(0, 4, {0, 1}), Record(&H40, 0, High), Record(0, 1, {}))
+        Dim Filespec = HexFile("wuxgasw-program", Record(&HF0, 0, Low), Record(0, 4, {0, 1}), Record(&H40, 0, High), Record(0, 1, {}))
         Program(Form, Filespec)
         Assert.Equal(Filespec, Form.ProgramFileTextBox.Text)
         Assert.True(Device.Bootloader)
-        Assert.Equal(Writes + 2, Device.Writes)
-        Assert.Equal(Low, Device.Flash.Skip(&HC0).Take(16))
+        Assert.Equal(Writes + 3, Device.Writes)
+        Assert.Equal(Low, Device.Flash.Skip(&HF0).Take(32))
         Assert.Equal(High, Device.Flash.Skip(&H10040).Take(4))
         Assert.Equal(&HFF, Device.Flash(&H10044))
         Assert.Equal(&HFF, Device.Flash(&H40))
