@@ -251,6 +251,9 @@ Partial Public Class frmMain
             Else
                 lblArray(i).Text = "" & i.ToString("X") & "h: "
             End If
+            ' Mono sizes an AutoSize label only once it has a parent: the columns below need its
+            ' width now.
+            lblArray(i).Width = lblArray(i).PreferredWidth
 
             'create new columns if labels don't fit in panel
             If MaxTop > 420 Then

@@ -42,10 +42,9 @@ Module modDefaults
         DefaultRegNames(&HE) = "VGNSEL"
         DefaultRegNames(&H13) = "IDRF"
         DefaultRegNames(&H14) = "DIMCTL"
-        DefaultRegNames(&H15) = "TEMPCTL"
-        DefaultRegNames(&H16) = "TEMPOFS"
-        DefaultRegNames(&H17) = "TEMPCTL2"
-        DefaultRegNames(&H18) = "TEMP"
+        'Temperature registers 15h..18h (offset at 16h, raw reading at 18h); the labels from 16h on
+        'stand beside the first column of boxes, so a name there would cover them
+        DefaultRegNames(&H15) = "TEMP"
     End Sub
 
     ''' <summary>
