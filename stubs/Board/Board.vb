@@ -19,9 +19,9 @@ Public Class Board
 
     Private Port As SerialPort
 
-    'A reply comes no sooner than a board at 9600 baud gives it: the frame and the reply take
-    'about 17 ms on the line, and the program sets up its wait after sending.
-    Private Const ReplyDelay As Integer = 25
+    'A reply comes no sooner than a board on a 9600-baud line gives it (the frame and the reply
+    'take about 17 ms there, the board its own time): the program sets up its wait after sending.
+    Private Const ReplyDelay As Integer = 40
 
     Public Sub New(ByVal PortName As String)
         Dim i As Integer
