@@ -6,10 +6,10 @@ Partial Public Class frmMain
     'For dumping of orion flash contents
 
     Private Function ReadOLEDSerial(ByVal RegAddr As Integer) As Byte
-        If SerialTransmissionFlag Then Return ""
+        If SerialTransmissionFlag Then Return 0
+        If Not SerialPort1.IsOpen Then SerialPort1.Open()
         SerialTransmissionFlag = True
         ExpectedByteCount = 7
-        If Not SerialPort1.IsOpen Then SerialPort1.Open()
         Dim MyCommand(9) As Byte
         MyCommand(0) = &H43
         MyCommand(1) = &H52
@@ -20,9 +20,9 @@ Partial Public Class frmMain
         MyCommand(6) = &H49
         MyCommand(7) = &HA
         MyCommand(8) = &HD
+        RxString = ""
         SerialPort1.Write(MyCommand, 0, 9)
         Application.DoEvents()
-        RxString = ""
         _100msCounter = 0
         ' This waits until RxString holds the reply terminator as the text "0A 0D". tmr100ms
         ' advances _100msCounter, so a value above 2 means the third tick since the reset just
@@ -52,9 +52,9 @@ Partial Public Class frmMain
         'second param decides the length of the response expected
         If data > 255 Or data < 0 Then Return ""
         If RegAddr > 255 Or RegAddr < 0 Then Return ""
+        If Not SerialPort1.IsOpen Then SerialPort1.Open()
         SerialTransmissionFlag = True
         ExpectedByteCount = 7
-        If Not SerialPort1.IsOpen Then SerialPort1.Open()
         ' The nine bytes are three command bytes, the register address, three data bytes, then 0A
         ' 0D.
         Dim MyCommand(9) As Byte
@@ -67,15 +67,15 @@ Partial Public Class frmMain
         MyCommand(6) = &H0
         MyCommand(7) = &HA
         MyCommand(8) = &HD
+        RxString = ""
         SerialPort1.Write(MyCommand, 0, 9)
         Application.DoEvents()
-        RxString = ""
         _100msCounter = 0
-        ' This loop polls every 10 ms until the terminator appears and does not check
-        ' _100msCounter. It returns only once a reply arrives.
+        ' This loop polls every 10 ms until the terminator appears or _100msCounter passes 2.
         While Not RxString.Contains(CType("0A 0D", String))
             Application.DoEvents()
             System.Threading.Thread.Sleep(10)
+            If _100msCounter > 2 Then Return CheckSerialResponseTime()
         End While
         Dim RxValueStr(1) As Char
         Dim RxValue As String
@@ -92,9 +92,9 @@ Partial Public Class frmMain
         'second param decides the length of the response expected
         If data > 255 Or data < 0 Then Return ""
         If RegAddr > 255 Or RegAddr < 0 Then Return ""
+        If Not SerialPort1.IsOpen Then SerialPort1.Open()
         SerialTransmissionFlag = True
         ExpectedByteCount = 7
-        If Not SerialPort1.IsOpen Then SerialPort1.Open()
         Dim MyCommand(9) As Byte
         MyCommand(0) = &H43
         MyCommand(1) = &H48
@@ -105,9 +105,9 @@ Partial Public Class frmMain
         MyCommand(6) = &H0
         MyCommand(7) = &HA
         MyCommand(8) = &HD
+        RxString = ""
         SerialPort1.Write(MyCommand, 0, 9)
         Application.DoEvents()
-        RxString = ""
         _100msCounter = 0
         While Not RxString.Contains(CType("0A 0D", String))
             Application.DoEvents()
@@ -132,9 +132,9 @@ Partial Public Class frmMain
         If data1 > 255 Then Return ""
         If data2 > 255 Then Return ""
         If RegAddr > 255 Or RegAddr < 0 Then Return ""
+        If Not SerialPort1.IsOpen Then SerialPort1.Open()
         SerialTransmissionFlag = True
         ExpectedByteCount = 7
-        If Not SerialPort1.IsOpen Then SerialPort1.Open()
         Dim MyCommand(9) As Byte
         MyCommand(0) = &H43
         MyCommand(1) = &H4B
@@ -145,9 +145,9 @@ Partial Public Class frmMain
         MyCommand(6) = &H0
         MyCommand(7) = &HA
         MyCommand(8) = &HD
+        RxString = ""
         SerialPort1.Write(MyCommand, 0, 9)
         Application.DoEvents()
-        RxString = ""
         _100msCounter = 0
         While Not RxString.Contains(CType("0A 0D", String))
             Application.DoEvents()
@@ -171,9 +171,9 @@ Partial Public Class frmMain
         If data1 > 255 Then Return ""
         If data2 > 255 Then Return ""
         If RegAddr > 255 Or RegAddr < 0 Then Return ""
+        If Not SerialPort1.IsOpen Then SerialPort1.Open()
         SerialTransmissionFlag = True
         ExpectedByteCount = 7
-        If Not SerialPort1.IsOpen Then SerialPort1.Open()
         Dim MyCommand(9) As Byte
         MyCommand(0) = &H43
         MyCommand(1) = &H63
@@ -184,9 +184,9 @@ Partial Public Class frmMain
         MyCommand(6) = CByte(tbl)
         MyCommand(7) = &HA
         MyCommand(8) = &HD
+        RxString = ""
         SerialPort1.Write(MyCommand, 0, 9)
         Application.DoEvents()
-        RxString = ""
         _100msCounter = 0
         While Not RxString.Contains(CType("0A 0D", String))
             Application.DoEvents()
@@ -203,10 +203,10 @@ Partial Public Class frmMain
     Private Sub btnUpdateLUT_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnUpdateLUT.Click
         If SerialTransmissionFlag Then Exit Sub
         If Not IsProductSelected() Then Exit Sub
+        If Not SerialPort1.IsOpen Then SerialPort1.Open()
         SerialTransmissionFlag = True
         DisableBtns()
         ExpectedByteCount = 7
-        If Not SerialPort1.IsOpen Then SerialPort1.Open()
         Dim MyCommand(9) As Byte
         MyCommand(0) = &H43
         MyCommand(1) = &H55
@@ -217,15 +217,19 @@ Partial Public Class frmMain
         MyCommand(6) = &H0
         MyCommand(7) = &HA
         MyCommand(8) = &HD
+        RxString = ""
         SerialPort1.Write(MyCommand, 0, 9)
         Application.DoEvents()
-        RxString = ""
         _100msCounter = 0
         While Not RxString.Contains(CType("0A 0D", String))
             Application.DoEvents()
             ' The LUT update gets a much longer wait than a register write: more than 60 ticks of
             ' tmr100ms instead of more than 2.
-            If _100msCounter > 60 Then Exit Sub
+            If _100msCounter > 60 Then
+                EnableBtns()
+                SerialTransmissionFlag = False
+                Exit Sub
+            End If
         End While
         Dim RxValueStr(1) As Char
         Dim RxValue As String
@@ -482,9 +486,9 @@ Partial Public Class frmMain
 
     Private Sub btnFPGARead_Click(ByVal Sender As System.Object, ByVal e As System.EventArgs) Handles btnFPGARead.Click
         If Not IsProductSelected() Then Exit Sub
+        If Not SerialPort1.IsOpen Then SerialPort1.Open()
         DisableBtns()
 
-        If Not SerialPort1.IsOpen Then SerialPort1.Open()
         Dim i As Integer
         For i = 0 To 5
             ' Register 0 is read once before the first FPGA register. Its result is not kept.
@@ -500,9 +504,9 @@ Partial Public Class frmMain
 
     Private Sub btnFPGAWrite_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnFPGAWrite.Click
         If Not IsProductSelected() Then Exit Sub
+        If Not SerialPort1.IsOpen Then SerialPort1.Open()
         DisableBtns()
 
-        If Not SerialPort1.IsOpen Then SerialPort1.Open()
         Dim i As Integer
         For i = 0 To 5
             WriteFPGARegister(i, Hex2Dec(txtBoxFPGAArray(i).Text))
@@ -514,8 +518,8 @@ Partial Public Class frmMain
 
     Private Sub btnGammaRead_Click(ByVal Sender As System.Object, ByVal e As System.EventArgs) Handles btnGammaRead.Click
         If Not IsProductSelected() Then Exit Sub
-        DisableBtns()
         If Not SerialPort1.IsOpen Then SerialPort1.Open()
+        DisableBtns()
         Dim i As Integer
         For i = 0 To 8
             If i = 0 Then
@@ -532,8 +536,8 @@ Partial Public Class frmMain
 
     Private Sub btnGammaWrite_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnGammaWrite.Click
         If Not IsProductSelected() Then Exit Sub
-        DisableBtns()
         If Not SerialPort1.IsOpen Then SerialPort1.Open()
+        DisableBtns()
         Dim i As Integer
         Dim GammaData1 As Byte
         Dim GammaData2 As Byte
@@ -613,15 +617,16 @@ Partial Public Class frmMain
         'Convert to decimal and update the scroll bars value
         TempInt1 = Hex2Dec(txtBoxArray(19).Text)
         TempInt2 = Hex2Dec(txtBoxArray(20).Text)
-        ' The scroll bars and text boxes are updated only when both values are from 0 to 254.
+        ' The scroll bars and text boxes are updated only when both values are from 0 to 254. A
+        ' value past a slider's maximum puts that slider at its maximum.
         If TempInt1 < 255 And TempInt1 >= 0 And TempInt2 < 255 And TempInt2 >= 0 Then
             scrlBRT1.Value = TempInt1
             If DUT = "REV2" Or DUT = "3D" Then
                 ' For REV2 and 3D the BRT2 slider runs inverted. For example, a register value of
                 ' 200 puts the slider at 55, while txtBRT2 still shows 200.
-                scrlBRT2.Value = 255 - TempInt2
+                scrlBRT2.Value = Math.Min(255 - TempInt2, scrlBRT2.Maximum)
             Else
-                scrlBRT2.Value = TempInt2
+                scrlBRT2.Value = Math.Min(TempInt2, scrlBRT2.Maximum)
             End If
             txtBRT1.Text = TempInt1
             txtBRT2.Text = TempInt2
@@ -631,6 +636,7 @@ Partial Public Class frmMain
 
     Private Sub btnFlip_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
         If Not IsProductSelected() Then Exit Sub
+        If Not SerialPort1.IsOpen Then SerialPort1.Open()
         DisableBtns()
         Dim j As Integer
         Dim TempReturnStr(RegistersCount) As String
@@ -710,8 +716,6 @@ Partial Public Class frmMain
 
         Filecontents = ""
 
-        Filecontents = txtSoftMesg.Text
-
         For j = 0 To RegistersCount
             ' Each value is followed by CR LF, which matches the split-and-trim done by
             ' btnOpenDefaultsFile_Click.
@@ -719,6 +723,8 @@ Partial Public Class frmMain
             Sleep(1)
             Application.DoEvents()
         Next
+        ' The message text follows the values, where btnOpenDefaultsFile_Click reads no further.
+        Filecontents += txtSoftMesg.Text
         SaveDefaultsFile(Filespec, Filecontents)
 
     End Sub
@@ -832,14 +838,14 @@ Partial Public Class frmMain
                         Address = Address - 65535
                         bytPage = 1
                     Else
-                        ' Addresses up to 255 go out whole in the second byte. For 256 the second
+                        ' Addresses up to 255 go out whole in the third byte. For 256 the second
                         ' byte is 1 and the third is 0.
                         If Address > 255 Then
                             bytAddrinpage = Fix(Address / 256)
                             byt = Address - (bytAddrinpage * 256)
                             bytCount = byt
                         Else
-                            bytAddrinpage = Address
+                            bytCount = Address
                         End If
                     End If
                     'Send the read page command

@@ -631,9 +631,8 @@ Partial Public Class frmMain
         Dim Reply As String
 
         If IsProductSelected() = False Then Exit Sub
-        DisableBtns()
-
         If SerialPort1.IsOpen = False Then SerialPort1.Open()
+        DisableBtns()
 
         Me.txtBoxVGNArray(0).Text = "0"
 
@@ -688,12 +687,11 @@ Partial Public Class frmMain
             Exit Function
         End If
 
+        If SerialPort1.IsOpen = False Then SerialPort1.Open()
         SerialTransmissionFlag = True
         ' DataReceived ignores replies shorter than 7 bytes.
         ExpectedByteCount = 7
         Dim SwHeader(9) As Byte
-
-        If SerialPort1.IsOpen = False Then SerialPort1.Open()
 
         ' The frame is "CAO", the address byte, three zero bytes, then LF and CR.
         SwHeader(0) = Asc("C")
@@ -706,18 +704,19 @@ Partial Public Class frmMain
         SwHeader(7) = 10
         SwHeader(8) = 13
 
+        RxString = ""
         ' The buffer holds ten bytes, but only the first nine are sent.
         SerialPort1.Write(SwHeader, 0, 9)
 
         System.Windows.Forms.Application.DoEvents()
 
-        RxString = ""
         _100msCounter = 0
 
-        ' This returns only once a reply containing bytes 0A 0D has been stored. There is no time
-        ' limit in this loop.
+        ' This returns once a reply containing bytes 0A 0D has been stored, or with the timeout
+        ' result once _100msCounter passes 2.
         While RxString.Contains("0A 0D") = False
             System.Windows.Forms.Application.DoEvents()
+            If _100msCounter > 2 Then Return CheckSerialResponseTime()
         End While
 
         ' The value comes from byte 2, characters 6 and 7, and byte 3, characters 9 and 10. The
@@ -732,7 +731,7 @@ Partial Public Class frmMain
         ' + 44 = 300.
         Value_0 = CStr(Hex2Dec(Str_1) + Hex2Dec(Str_0) * 256)
 
-        ' This is the only place the flag is reset, so it clears only when parsing completes.
+        ' Here, or in CheckSerialResponseTime on a timeout, the flag is reset.
         SerialTransmissionFlag = False
         Return Value_0
 

@@ -181,17 +181,18 @@ Partial Public Class frmMain
             EEQCmd(7) = 10      'Line Feed
             EEQCmd(8) = 13      'Carriage Return
 
+            RxString = ""
             SerialPort1.Write(EEQCmd, 0, 9)
 
             System.Threading.Thread.Sleep(1)
             Application.DoEvents()
 
-            RxString = ""
             _100msCounter = 0
-            ' None of the waits in this method checks _100msCounter. Each one ends only when "0A
-            ' 0D" arrives.
+            ' Each wait in this method ends when "0A 0D" arrives, or ends the method once
+            ' _100msCounter passes 2.
             While Not RxString.Contains("0A 0D")
                 Application.DoEvents()
+                If _100msCounter > 2 Then Exit Sub
             End While
 
             System.Threading.Thread.Sleep(100)
@@ -211,15 +212,16 @@ Partial Public Class frmMain
             EEQCmd(7) = 10      'Line Feed
             EEQCmd(8) = 13      'Carriage Return
 
+            RxString = ""
             SerialPort1.Write(EEQCmd, 0, 9)
 
             System.Threading.Thread.Sleep(1)
             Application.DoEvents()
 
-            RxString = ""
             _100msCounter = 0
             While Not RxString.Contains("0A 0D")
                 Application.DoEvents()
+                If _100msCounter > 2 Then Exit Sub
             End While
         Next
 
@@ -236,15 +238,16 @@ Partial Public Class frmMain
             EEQCmd(7) = 10      'Line Feed
             EEQCmd(8) = 13      'Carriage Return
 
+            RxString = ""
             SerialPort1.Write(EEQCmd, 0, 9)
 
             System.Threading.Thread.Sleep(1)
             Application.DoEvents()
 
-            RxString = ""
             _100msCounter = 0
             While Not RxString.Contains("0A 0D")
                 Application.DoEvents()
+                If _100msCounter > 2 Then Exit Sub
             End While
         Next
 
@@ -261,15 +264,16 @@ Partial Public Class frmMain
             EEQCmd(7) = 10      'Line Feed
             EEQCmd(8) = 13      'Carriage Return
 
+            RxString = ""
             SerialPort1.Write(EEQCmd, 0, 9)
 
             System.Threading.Thread.Sleep(1)
             Application.DoEvents()
 
-            RxString = ""
             _100msCounter = 0
             While Not RxString.Contains("0A 0D")
                 Application.DoEvents()
+                If _100msCounter > 2 Then Exit Sub
             End While
         Next
 
@@ -287,15 +291,16 @@ Partial Public Class frmMain
             EEQCmd(7) = 10      'Line Feed
             EEQCmd(8) = 13      'Carriage Return
 
+            RxString = ""
             SerialPort1.Write(EEQCmd, 0, 9)
 
             System.Threading.Thread.Sleep(1)
             Application.DoEvents()
 
-            RxString = ""
             _100msCounter = 0
             While Not RxString.Contains("0A 0D")
                 Application.DoEvents()
+                If _100msCounter > 2 Then Exit Sub
             End While
         Next
 
@@ -312,15 +317,16 @@ Partial Public Class frmMain
             EEQCmd(7) = 10      'Line Feed
             EEQCmd(8) = 13      'Carriage Return
 
+            RxString = ""
             SerialPort1.Write(EEQCmd, 0, 9)
 
             System.Threading.Thread.Sleep(1)
             Application.DoEvents()
 
-            RxString = ""
             _100msCounter = 0
             While Not RxString.Contains("0A 0D")
                 Application.DoEvents()
+                If _100msCounter > 2 Then Exit Sub
             End While
         Next
 
@@ -337,15 +343,16 @@ Partial Public Class frmMain
             EEQCmd(7) = 10      'Line Feed
             EEQCmd(8) = 13      'Carriage Return
 
+            RxString = ""
             SerialPort1.Write(EEQCmd, 0, 9)
 
             System.Threading.Thread.Sleep(1)
             Application.DoEvents()
 
-            RxString = ""
             _100msCounter = 0
             While Not RxString.Contains("0A 0D")
                 Application.DoEvents()
+                If _100msCounter > 2 Then Exit Sub
             End While
         Next
         'Write all green gamma register values to EEPROM
@@ -367,36 +374,38 @@ Partial Public Class frmMain
             EEQCmd(7) = 10      'Line Feed
             EEQCmd(8) = 13      'Carriage Return
 
+            RxString = ""
             SerialPort1.Write(EEQCmd, 0, 9)
 
             System.Threading.Thread.Sleep(1)
             Application.DoEvents()
 
-            RxString = ""
             _100msCounter = 0
             While Not RxString.Contains("0A 0D")
                 Application.DoEvents()
+                If _100msCounter > 2 Then Exit Sub
             End While
 
             EEQCmd(0) = &H43    'C
             EEQCmd(1) = &H57    'W
             EEQCmd(2) = &H31    'Address
-            EEQCmd(3) = z       'Placeholder
+            EEQCmd(3) = z + 1   'Placeholder
             EEQCmd(4) = greengammaval And &HFF   'Placeholder
             EEQCmd(5) = 0       'Placeholder
             EEQCmd(6) = &H49    'I
             EEQCmd(7) = 10      'Line Feed
             EEQCmd(8) = 13      'Carriage Return
 
+            RxString = ""
             SerialPort1.Write(EEQCmd, 0, 9)
 
             System.Threading.Thread.Sleep(1)
             Application.DoEvents()
 
-            RxString = ""
             _100msCounter = 0
             While Not RxString.Contains("0A 0D")
                 Application.DoEvents()
+                If _100msCounter > 2 Then Exit Sub
             End While
             i = i + 1 'increment the color index for this color (R, G, B, etc)
         Next
@@ -405,7 +414,7 @@ Partial Public Class frmMain
         EEQCmd(0) = &H43        'C
         EEQCmd(1) = &H57        'W
         EEQCmd(2) = &H31        'Address
-        EEQCmd(3) = z           'Placeholder
+        EEQCmd(3) = &H89        'Placeholder
         ' Month (1 to 12) and day (1 to 31) are sent as plain numbers.
         EEQCmd(4) = Month(Today)   'Placeholder
         EEQCmd(5) = 0           'Placeholder
@@ -413,42 +422,44 @@ Partial Public Class frmMain
         EEQCmd(7) = 10          'Line Feed
         EEQCmd(8) = 13          'Carriage Return
 
+        RxString = ""
         SerialPort1.Write(EEQCmd, 0, 9)
 
         System.Threading.Thread.Sleep(1)
         Application.DoEvents()
 
-        RxString = ""
         _100msCounter = 0
         While Not RxString.Contains("0A 0D")
             Application.DoEvents()
+            If _100msCounter > 2 Then Exit Sub
         End While
 
         EEQCmd(0) = &H43        'C
         EEQCmd(1) = &H57        'W
         EEQCmd(2) = &H31        'Address
-        EEQCmd(3) = z           'Placeholder
+        EEQCmd(3) = &H8A        'Placeholder
         EEQCmd(4) = DateAndTime.Day(Today) 'Placeholder
         EEQCmd(5) = 0           'Placeholder
         EEQCmd(6) = &H49        'I
         EEQCmd(7) = 10          'Line Feed
         EEQCmd(8) = 13          'Carriage Return
 
+        RxString = ""
         SerialPort1.Write(EEQCmd, 0, 9)
 
         System.Threading.Thread.Sleep(1)
         Application.DoEvents()
 
-        RxString = ""
         _100msCounter = 0
         While Not RxString.Contains("0A 0D")
             Application.DoEvents()
+            If _100msCounter > 2 Then Exit Sub
         End While
 
         EEQCmd(0) = &H43        'C
         EEQCmd(1) = &H57        'W
         EEQCmd(2) = &H31        'Address
-        EEQCmd(3) = z           'Placeholder
+        EEQCmd(3) = &H8B        'Placeholder
         ' The four-digit year is split into its first two and last two decimal digits. Each is
         ' converted from text to a number from 0 to 99.
         EEQCmd(4) = Strings.Left(Year(Today), 2)    'Placeholder
@@ -457,36 +468,38 @@ Partial Public Class frmMain
         EEQCmd(7) = 10          'Line Feed
         EEQCmd(8) = 13          'Carriage Return
 
+        RxString = ""
         SerialPort1.Write(EEQCmd, 0, 9)
 
         System.Threading.Thread.Sleep(1)
         Application.DoEvents()
 
-        RxString = ""
         _100msCounter = 0
         While Not RxString.Contains("0A 0D")
             Application.DoEvents()
+            If _100msCounter > 2 Then Exit Sub
         End While
 
         EEQCmd(0) = &H43        'C
         EEQCmd(1) = &H57        'W
         EEQCmd(2) = &H31        'Address
-        EEQCmd(3) = z           'Placeholder
+        EEQCmd(3) = &H8C        'Placeholder
         EEQCmd(4) = Strings.Right(Year(Today), 2)    'Placeholder
         EEQCmd(5) = 0           'Placeholder
         EEQCmd(6) = &H49        'I
         EEQCmd(7) = 10          'Line Feed
         EEQCmd(8) = 13          'Carriage Return
 
+        RxString = ""
         SerialPort1.Write(EEQCmd, 0, 9)
 
         System.Threading.Thread.Sleep(1)
         Application.DoEvents()
 
-        RxString = ""
         _100msCounter = 0
         While Not RxString.Contains("0A 0D")
             Application.DoEvents()
+            If _100msCounter > 2 Then Exit Sub
         End While
 
         ' Two "Cq" commands close the sequence.
@@ -501,15 +514,16 @@ Partial Public Class frmMain
             EEQCmd(7) = 10      'Line Feed
             EEQCmd(8) = 13      'Carriage Return
 
+            RxString = ""
             SerialPort1.Write(EEQCmd, 0, 9)
 
             System.Threading.Thread.Sleep(1)
             Application.DoEvents()
 
-            RxString = ""
             _100msCounter = 0
             While Not RxString.Contains("0A 0D")
                 Application.DoEvents()
+                If _100msCounter > 2 Then Exit Sub
             End While
         Next
     End Sub
@@ -521,13 +535,12 @@ Partial Public Class frmMain
     Private Sub btnReadRegisters_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnReadRegisters.Click
         If IsProductSelected() = False Then Exit Sub
 
+        If SerialPort1.IsOpen = False Then SerialPort1.Open()
         DisableBtns()
 
         ' Box 0 is cleared so the FF/FF/FF check and the revision parse see only this pass's
         ' value.
         txtBoxArray(0).Text = "" 'Flush Revision for proper detection
-
-        If SerialPort1.IsOpen = False Then SerialPort1.Open()
 
         For i As Integer = &H0 To RegistersCount
             If i = 0 Then
@@ -566,11 +579,10 @@ Partial Public Class frmMain
     Private Sub btnWriteRegisters_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnWriteRegisters.Click
         If IsProductSelected() = False Then Exit Sub
 
+        If SerialPort1.IsOpen = False Then SerialPort1.Open()
         DisableBtns()
 
         Dim regData(RegistersCount) As String
-
-        If SerialPort1.IsOpen = False Then SerialPort1.Open()
 
         SerialPort1.DiscardOutBuffer() 'discard any existing data in output buffer
 
@@ -603,6 +615,7 @@ Partial Public Class frmMain
     Private Sub btnEEPROMWrite_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnEEPROMWrite.Click
         If IsProductSelected() = False Then Exit Sub
 
+        If SerialPort1.IsOpen = False Then SerialPort1.Open()
         DisableBtns()
 
         EEPROMWrite()
@@ -646,8 +659,8 @@ Partial Public Class frmMain
             Return ""
         End If
 
-        SerialTransmissionFlag = True
         If SerialPort1.IsOpen = False Then SerialPort1.Open()
+        SerialTransmissionFlag = True
 
         ExpectedByteCount = 7   '1 Start Byte  --- 1 Command --- 1 Address --- 1 Packet Count --- 1 Data --- 2 CR LF
         Mtxt(0) = &H43  'C - Command: Read EEPROM
@@ -660,12 +673,12 @@ Partial Public Class frmMain
         Mtxt(7) = 10    ' Line feed
         Mtxt(8) = 13    ' Carriage return
 
+        ' RxString is emptied so that a terminator from an earlier reply cannot end this wait.
+        RxString = ""
         SerialPort1.Write(Mtxt, 0, 9)
 
         System.Windows.Forms.Application.DoEvents()
 
-        ' RxString is emptied so that a terminator from an earlier reply cannot end this wait.
-        RxString = ""
         _100msCounter = 0
         While Not RxString.Contains("0A 0D")
             Application.DoEvents()
@@ -704,10 +717,10 @@ Partial Public Class frmMain
             Return ""
         End If
 
+        If SerialPort1.IsOpen = False Then SerialPort1.Open()
         SerialTransmissionFlag = True
 
         ExpectedByteCount = 7   '1 Start Byte  --- 1 Command --- 1 Address --- 1 Packet Count --- 1 Data --- 2 CR LF
-        If SerialPort1.IsOpen = False Then SerialPort1.Open()
 
         Mtxt(0) = &H43  'C - Command: Read EEPROM
         Mtxt(1) = &H47  'G
@@ -719,16 +732,15 @@ Partial Public Class frmMain
         Mtxt(7) = 10    ' Line feed
         Mtxt(8) = 13    ' Carriage return
 
+        RxString = ""
         SerialPort1.Write(Mtxt, 0, 9)
 
         System.Windows.Forms.Application.DoEvents()
 
-        RxString = ""
         _100msCounter = 0
-        ' Unlike ReadRegister, this wait has no counter check, so it ends only when the terminator
-        ' arrives.
         While Not RxString.Contains("0A 0D")
             Application.DoEvents()
+            If _100msCounter > 2 Then Return CheckSerialResponseTime()
         End While
 
         Dim buffer(1) As Char 'Create a buffer to hold the value we need
@@ -757,9 +769,9 @@ Partial Public Class frmMain
             Return ""
         End If
 
+        If SerialPort1.IsOpen = False Then SerialPort1.Open()
         SerialTransmissionFlag = True
         ExpectedByteCount = 7   '1 Start Byte  --- 1 Command --- 1 Address --- 1 Packet Count --- 1 Data --- 2 CR LF
-        If SerialPort1.IsOpen = False Then SerialPort1.Open()
 
         Mtxt(0) = &H43  'C - Command: Read EEPROM
         Mtxt(1) = &H4E  'N
@@ -771,11 +783,11 @@ Partial Public Class frmMain
         Mtxt(7) = 10    ' Line feed
         Mtxt(8) = 13    ' Carriage return
 
+        RxString = ""
         SerialPort1.Write(Mtxt, 0, 9)
 
         System.Windows.Forms.Application.DoEvents()
 
-        RxString = ""
         _100msCounter = 0
         While Not RxString.Contains("0A 0D")
             Application.DoEvents()
@@ -818,9 +830,9 @@ Partial Public Class frmMain
             Return ""
         End If
 
+        If SerialPort1.IsOpen = False Then SerialPort1.Open()
         SerialTransmissionFlag = True
         ExpectedByteCount = 7   '1 Start Byte  --- 1 Command --- 1 Address --- 1 Packet Count --- 1 Data --- 2 CR LF
-        If SerialPort1.IsOpen = False Then SerialPort1.Open()
 
         Mtxt(0) = &H43  'C - Command: Read EEPROM
         Mtxt(1) = &H4E  'N
@@ -832,11 +844,11 @@ Partial Public Class frmMain
         Mtxt(7) = 10    ' Line feed
         Mtxt(8) = 13    ' Carriage return
 
+        RxString = ""
         SerialPort1.Write(Mtxt, 0, 9)
 
         System.Windows.Forms.Application.DoEvents()
 
-        RxString = ""
         _100msCounter = 0
         While Not RxString.Contains("0A 0D")
             Application.DoEvents()
@@ -866,9 +878,9 @@ Partial Public Class frmMain
             Exit Sub
         End If
 
+        If SerialPort1.IsOpen = False Then SerialPort1.Open()
         SerialTransmissionFlag = True
         ExpectedByteCount = 7   '1 Start Byte  --- 1 Command --- 1 Address --- 1 Packet Count --- 1 Data --- 2 CR LF
-        If SerialPort1.IsOpen = False Then SerialPort1.Open()
 
         Mtxt(0) = &H43  'C - Command: Read EEPROM
         Mtxt(1) = &H73  's
@@ -880,11 +892,11 @@ Partial Public Class frmMain
         Mtxt(7) = 10    ' Line feed
         Mtxt(8) = 13    ' Carriage return
 
+        RxString = ""
         SerialPort1.Write(Mtxt, 0, 9)
 
         System.Windows.Forms.Application.DoEvents()
 
-        RxString = ""
         _100msCounter = 0
         While Not RxString.Contains("0A 0D")
             Application.DoEvents()
@@ -912,13 +924,14 @@ Partial Public Class frmMain
             Exit Sub
         End If
 
+        ' This is the inverse of ReadSystemGamma: 2.2 becomes 220. Mtxt(4) is a Byte, so only
+        ' entries from 0 to 2.55 are sent. Text that Val cannot read gives 0.
+        regrequest = Val(txtSystemGamma.Text) * 100
+        If regrequest > 255 Or regrequest < 0 Then Exit Sub
+
+        If SerialPort1.IsOpen = False Then SerialPort1.Open()
         SerialTransmissionFlag = True
         ExpectedByteCount = 7   '1 Start Byte  --- 1 Command --- 1 Address --- 1 Packet Count --- 1 Data --- 2 CR LF
-        If SerialPort1.IsOpen = False Then SerialPort1.Open()
-
-        ' This is the inverse of ReadSystemGamma: 2.2 becomes 220. Mtxt(4) is a Byte, so only
-        ' entries from 0 to 2.55 can be sent. Text that Val cannot read gives 0.
-        regrequest = Val(txtSystemGamma.Text) * 100
 
         Mtxt(0) = &H43  'C - Command: Read EEPROM
         Mtxt(1) = &H6E  'n
@@ -930,11 +943,11 @@ Partial Public Class frmMain
         Mtxt(7) = 10    ' Line feed
         Mtxt(8) = 13    ' Carriage return
 
+        RxString = ""
         SerialPort1.Write(Mtxt, 0, 9)
 
         System.Windows.Forms.Application.DoEvents()
 
-        RxString = ""
         _100msCounter = 0
         While Not RxString.Contains("0A 0D")
             Application.DoEvents()
@@ -961,9 +974,9 @@ Partial Public Class frmMain
             Return ""
         End If
 
+        If SerialPort1.IsOpen = False Then SerialPort1.Open()
         SerialTransmissionFlag = True
         ExpectedByteCount = 7   '1 Start Byte  --- 1 Command --- 1 Address --- 1 Packet Count --- 1 Data --- 2 CR LF
-        If SerialPort1.IsOpen = False Then SerialPort1.Open()
 
         Mtxt(0) = &H43  'C - Command: Read EEPROM
         Mtxt(1) = &H52  'R
@@ -977,11 +990,11 @@ Partial Public Class frmMain
         Mtxt(7) = 10    ' Line feed
         Mtxt(8) = 13    ' Carriage return
 
+        RxString = ""
         SerialPort1.Write(Mtxt, 0, 9)
 
         System.Windows.Forms.Application.DoEvents()
 
-        RxString = ""
         _100msCounter = 0
         While Not RxString.Contains("0A 0D")
             Application.DoEvents()

@@ -34,13 +34,13 @@ Partial Public Class frmMain
                 Do While Len(Hex) < 6 : Hex = "0" & Hex : Loop
                 byte2 = 0
                 byte0 = 0
-                ' Example: address 66560 gives address1 = 1024, byte2 = 1, byte0 = 0. Address 2048
+                ' Example: address 66560 gives address1 = 1024, byte2 = 65, byte0 = 0. Address 2048
                 ' gives byte2 = 2.
                 If address > 65535 Then
                     byte1 = 25
                     address1 = address - 65536
-                    byte2 = Fix(address1 / 1024)
-                    byte0 = address1 - byte2 * 1024
+                    byte2 = Fix(address1 / 1024) + 64
+                    byte0 = address1 - (byte2 - 64) * 1024
                 ElseIf address > 1023 Then
                     byte2 = Fix(address / 1024)
                     address1 = address - byte2 * 1024
@@ -100,8 +100,10 @@ Partial Public Class frmMain
 
                 Application.DoEvents()
                 System.Threading.Thread.Sleep(60)
-                ' Any non-empty reply ends the wait, and the loop ends only when some reply
-                ' arrives. Text that doesn't start with K or N is dropped with no message.
+                ' Any non-empty reply ends the wait, and no reply for more than 60 ticks of
+                ' tmr100ms ends the erase. Text that doesn't start with K or N is dropped with no
+                ' message.
+                _100msCounter = 0
                 Do Until Rsp <> ""
                     Application.DoEvents()
                     Rsp = SerialPort1.ReadExisting
@@ -111,6 +113,10 @@ Partial Public Class frmMain
                         Msgs.Text = Msgs.Text & "Write Failed" & vbCrLf
                     End If
                     Application.DoEvents()
+                    If _100msCounter > 60 Then
+                        Msgs.Text = Msgs.Text & "Write Failed" & vbCrLf
+                        Exit Sub
+                    End If
                 Loop
 
                 System.Threading.Thread.Sleep(60)
@@ -197,7 +203,9 @@ Partial Public Class frmMain
                     Application.DoEvents()
                     System.Threading.Thread.Sleep(60)
 
-                    ' The wait ends on any non-empty reply. It has no time limit.
+                    ' The wait ends on any non-empty reply, and no reply for more than 60 ticks of
+                    ' tmr100ms ends the programming.
+                    _100msCounter = 0
                     Do Until input <> ""
                         Application.DoEvents()
                         input = SerialPort1.ReadExisting
@@ -207,6 +215,10 @@ Partial Public Class frmMain
                             Msgs.Text = Msgs.Text & "Write Failed" & vbCrLf
                         End If
                         Application.DoEvents()
+                        If _100msCounter > 60 Then
+                            Msgs.Text = Msgs.Text & "Write Failed" & vbCrLf
+                            Exit Sub
+                        End If
                     Loop
                     System.Threading.Thread.Sleep(200)
                 End With
@@ -222,11 +234,11 @@ Partial Public Class frmMain
             MsgBox("Select a Comm Port First.")
             Exit Sub
         End If
-        OpenFileDialog1.ShowDialog()
         With OpenFileDialog1
             OpenFileDialog1.Title = "Hex file to load"
             OpenFileDialog1.DefaultExt = ".hex"
             OpenFileDialog1.Filter = "Hex (*.hex)|*.hex|All Files (*.*)|*.*"
+            If OpenFileDialog1.ShowDialog() <> DialogResult.OK Then Exit Sub
             ' An empty file name ends the click before the port is touched.
             If Len(OpenFileDialog1.FileName) = 0 Then Exit Sub
             If LCase(Microsoft.VisualBasic.Right(OpenFileDialog1.FileName, 4)) <> ".hex" Then
@@ -234,8 +246,9 @@ Partial Public Class frmMain
                 Exit Sub
             End If
             ProgramFileTextBox.Text = OpenFileDialog1.FileName
-            ' mem is filled from the file before the bootloader connection is tried.
-            LoadHexFile(OpenFileDialog1.FileName)
+            ' mem is filled from the file before the bootloader connection is tried, which a
+            ' file that does not load stops.
+            If Not LoadHexFile(OpenFileDialog1.FileName) Then Exit Sub
         End With
         ' btnConnect closes the port when it fails, so it has to be reopened here on the next
         ' attempt.
@@ -311,9 +324,9 @@ Partial Public Class frmMain
     End Function
     ''' <summary>
     ''' Reads an Intel HEX file into mem after setting every byte to &amp;HFF. Record types 0, 1 and
-    ''' 4 are used, and other types are skipped.
+    ''' 4 are used, and other types are skipped. The result is False when the file does not load.
     ''' </summary>
-    Public Sub LoadHexFile(ByVal name As String)
+    Public Function LoadHexFile(ByVal name As String) As Boolean
         Dim F As Long
         Dim address As Long
         Dim i As Long
@@ -387,17 +400,18 @@ Partial Public Class frmMain
 
 
         FileClose(CInt(F))
-        Return
+        Return True
 
 BadInput:
         MsgBox("Error opening '" & name & _
             "' for input")
-        Exit Sub
+        Exit Function
 
 
 BadInputFile:
+        FileClose(CInt(F))
         MsgBox("Error loading hex file")
-    End Sub
+    End Function
     ''' <summary>
     ''' Writes all registers with register 2 set to &amp;H20 (display off), reads the raw
     ''' temperature from &amp;H18 and writes the computed offset to &amp;H16. It then restores
@@ -409,6 +423,11 @@ BadInputFile:
         Dim TempOffset As Double
         Dim DefaultValue As String
         Dim Temp As Integer
+        If Not IsNumeric(txtCalibrationTemperature.Text) Then
+            MsgBox("Enter the calibration temperature.")
+            Exit Sub
+        End If
+        If Not SerialPort1.IsOpen Then SerialPort1.Open()
         DisableBtns()
         ' This is kept so register 2 can be written back at the end. Registers 21 to 23 keep the
         ' values set below.
@@ -495,12 +514,11 @@ BadInputFile:
         Dim tempArray2() As Char
         Dim LSB As String
         Dim MSB As String
-        SerialTransmissionFlag = True
-        ExpectedByteCount = 7
-
         If Not SerialPort1.IsOpen Then
             SerialPort1.Open()
         End If
+        SerialTransmissionFlag = True
+        ExpectedByteCount = 7
 
         Dim TxArray(9) As Byte
         '------------------------------------------------
@@ -514,15 +532,17 @@ BadInputFile:
         TxArray(6) = &H0
         TxArray(7) = &HA
         TxArray(8) = &HD
+        RxString = ""
         SerialPort1.Write(TxArray, 0, 9)
         Application.DoEvents()
 
-        RxString = ""
-
         _100msCounter = 0
-        ' Unlike the gamma requests, this wait has no _100msCounter limit.
         Do Until RxString.Contains("0A 0D")
             Application.DoEvents()
+            If _100msCounter > 2 Then
+                SerialTransmissionFlag = False
+                Exit Sub
+            End If
         Loop
 
         ReDim tempArray(1)
@@ -540,6 +560,11 @@ BadInputFile:
         SetLUT()
     End Sub
     Private Sub EraseBtn_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles EraseBtn.Click
+        If Not SerialPort1.IsOpen Then SerialPort1.Open()
+        If Not btnConnect() Then
+            MsgBox("You must be connected to the bootloader first")
+            Exit Sub
+        End If
         eraseFlash()
     End Sub
     Private Sub ReadRedGamma_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ReadRedGamma.Click
@@ -547,10 +572,10 @@ BadInputFile:
         If Not IsProductSelected() Then
             Exit Sub
         End If
-        DisableBtns()
         If Not SerialPort1.IsOpen Then
             SerialPort1.Open()
         End If
+        DisableBtns()
 
         For i = 0 To 8
             If i = 0 Then
@@ -568,10 +593,10 @@ BadInputFile:
         If Not IsProductSelected() Then
             Exit Sub
         End If
-        DisableBtns()
         If Not SerialPort1.IsOpen Then
             SerialPort1.Open()
         End If
+        DisableBtns()
 
         For i = 0 To 8
             If i = 0 Then
@@ -589,10 +614,10 @@ BadInputFile:
         If Not IsProductSelected() Then
             Exit Sub
         End If
-        DisableBtns()
         If Not SerialPort1.IsOpen Then
             SerialPort1.Open()
         End If
+        DisableBtns()
 
         For i = 0 To 8
             If i = 0 Then
@@ -616,15 +641,14 @@ BadInputFile:
         If Not IsProductSelected() Then
             Exit Sub
         End If
+        If Not SerialPort1.IsOpen Then
+            SerialPort1.Open()
+        End If
         SerialTransmissionFlag = True
         DisableBtns()
         Dim TempString As String
         Dim tempArray() As Char
         ExpectedByteCount = 7
-
-        If Not SerialPort1.IsOpen Then
-            SerialPort1.Open()
-        End If
 
         Dim TxArray(9) As Byte
         '------------------------------------------------
@@ -637,16 +661,17 @@ BadInputFile:
         TxArray(6) = &H0
         TxArray(7) = &HA
         TxArray(8) = &HD
+        RxString = ""
         SerialPort1.Write(TxArray, 0, 9)
         Application.DoEvents()
-
-        RxString = ""
 
         _100msCounter = 0
         ' Gives up once _100msCounter passes 60.
         Do Until RxString.Contains("0A 0D")
             Application.DoEvents()
             If _100msCounter > 60 Then
+                EnableBtns()
+                SerialTransmissionFlag = False
                 Exit Sub
             End If
         Loop
@@ -665,10 +690,10 @@ BadInputFile:
         If Not IsProductSelected() Then
             Exit Sub
         End If
-        DisableBtns()
         If Not SerialPort1.IsOpen Then
             SerialPort1.Open()
         End If
+        DisableBtns()
 
         ' Each entry is split into high and low bytes, so it must be 0 to 65535. Text Val can't
         ' read counts as 0. Example: 1000 gives 3 and 232.
@@ -698,10 +723,10 @@ BadInputFile:
             Exit Sub
         End If
 
-        DisableBtns()
         If Not SerialPort1.IsOpen Then
             SerialPort1.Open()
         End If
+        DisableBtns()
 
         For i = 0 To 8
             byte1 = Fix(Val(GreenGammaArray(i).Text) / 256)
@@ -726,10 +751,10 @@ BadInputFile:
         If Not IsProductSelected() Then
             Exit Sub
         End If
-        DisableBtns()
         If Not SerialPort1.IsOpen Then
             SerialPort1.Open()
         End If
+        DisableBtns()
 
         For i = 0 To 8
             byte1 = Fix(Val(BlueGammaArray(i).Text) / 256)
@@ -765,12 +790,11 @@ BadInputFile:
         If (RegAddr > &HFF) Or (RegAddr < 0) Then
             Return ""
         End If
-        SerialTransmissionFlag = True
-        ExpectedByteCount = 7
-
         If Not SerialPort1.IsOpen Then
             SerialPort1.Open()
         End If
+        SerialTransmissionFlag = True
+        ExpectedByteCount = 7
 
         Dim TxArray(9) As Byte
         '------------------------------------------------
@@ -783,10 +807,9 @@ BadInputFile:
         TxArray(6) = &H0
         TxArray(7) = &HA
         TxArray(8) = &HD
+        RxString = ""
         SerialPort1.Write(TxArray, 0, 9)
         Application.DoEvents()
-
-        RxString = ""
 
         _100msCounter = 0
         Do Until RxString.Contains("0A 0D")
@@ -813,10 +836,10 @@ BadInputFile:
         If Not IsProductSelected() Then
             Exit Sub
         End If
-        DisableBtns()
         If Not SerialPort1.IsOpen Then
             SerialPort1.Open()
         End If
+        DisableBtns()
 
         ' Appends one line per gamma address 0 to 255. A refused read shows as an empty line.
         For i = 0 To 255

@@ -37,9 +37,16 @@ Public Class BoardTests
                    Form.txtNumLot.Text = "LOT123"
                    Form.txtNumWafer.Text = "W001"
                    Boxes()(55).Text = "3C"
+                   Form.PanelGamma.Controls.OfType(Of TextBox).ToList()(9).Text = "1234"
                End Sub)
         Ui.Click(Form.btnEEPROMWrite)
         Assert.False(Device.EepromWritable)
+        Assert.Equal(&H12, Device.Eeprom(106))
+        Assert.Equal(&H34, Device.Eeprom(107))
+        Assert.Equal(Today.Month, Device.Eeprom(&H89))
+        Assert.Equal(Today.Day, Device.Eeprom(&H8A))
+        Assert.Equal(Today.Year \ 100, Device.Eeprom(&H8B))
+        Assert.Equal(Today.Year Mod 100, Device.Eeprom(&H8C))
         Ui.Run(Sub() Boxes()(55).Text = "")
         Ui.Click(Form.btnReadEEPROM)
         Assert.Equal("S9876", Form.txtNumSerial.Text)
@@ -49,8 +56,25 @@ Public Class BoardTests
     End Sub
 
     <Fact>
+    Public Sub EepromWriteAndA2dGiveUpWithNothingAnswering()
+        Dim Form = Ui.StartOnPort()
+        Device.Silent = True
+        Ui.Click(Form.A2DReadbtn)
+        Ui.Run(Sub() Form.btnEEPROMWrite.Visible = True)
+        Ui.Click(Form.btnEEPROMWrite)
+        Assert.True(Form.btnEEPROMWrite.Enabled)
+        Device.Silent = False
+        Device.Regs(&HE) = 3
+        Ui.Click(Form.A2DReadbtn)
+        Assert.Equal(CStr(Device.A2D(3)), Form.A2Ddata.Text)
+    End Sub
+
+    <Fact>
     Public Sub CalibrateWritesTheOffsetFromTheEnteredTemperature()
         Dim Form = Ui.StartOnPort()
+        Ui.Run(Sub() Form.txtCalibrationTemperature.Text = "")
+        Ui.Click(Form.CalibrateBtn)
+        Assert.Equal("Enter the calibration temperature.", Messages.Last())
         Device.Regs(&H2) = &H2
         Device.Regs(&H18) = &H90
         Ui.Click(Form.btnReadRegisters)

@@ -42,28 +42,42 @@ Public Class BootLoaderTests
     End Sub
 
     <Fact>
-    Public Sub ProgramRefusesNoPortOtherFilesAndBadRecords()
+    Public Sub ProgramRefusesNoPortOtherFilesBadRecordsAndACancelledDialog()
         Dim Form = Ui.Start()
         Program(Form, "")
         Assert.Equal("Select a Comm Port First.", Messages.Last())
         Form = Ui.StartOnPort()
-        Program(Form, "firmware.txt")
+        Dim Other = Path.Combine(Path.GetTempPath(), "firmware.txt")
+        File.WriteAllText(Other, "")
+        Program(Form, Other)
         Assert.Equal("Invalid file", Messages.Last())
-        Program(Form, HexFile("wuxgasw-bad", "not a record"))
+        Dim Writes = Device.Writes
+        Program(Form, HexFile("wuxgasw-bad", Record(&HC0, 0, Low), "not a record"))
         Assert.Contains("Error loading hex file", Messages)
+        Ui.Answer = DialogResult.Cancel
+        Program(Form, HexFile("wuxgasw-cancelled", Record(&HC0, 0, Low), Record(0, 1, {})))
+        Assert.Equal(Writes, Device.Writes)
     End Sub
 
     <Fact>
-    Public Sub HiddenEraseClearsTheFlashAndWritesTheBootloaderBack()
+    Public Sub HiddenEraseConnectsClearsTheFlashAndWritesTheBootloaderBack()
         Dim Form = Ui.StartOnPort()
-        Program(Form, HexFile("wuxgasw-erase", Record(&HC0, 0, Low), Record(0, 1, {})))
+        Device.Bootloader = False
+        Device.Flash(&HC0) = 0
+        Device.Flash(&H10000) = 0
+        Device.Flash(&H1EFFF) = 0
         Dim Erases = Device.Erases
         Dim Writes = Device.Writes
-        Ui.Run(Sub() Form.EraseBtn.Visible = True)
+        Ui.Run(Sub()
+                   Form.tabRegisters.SelectedTab = Form.TabPage3
+                   Form.EraseBtn.Visible = True
+               End Sub)
         Ui.Click(Form.EraseBtn)
         Assert.Equal(Erases + 124, Device.Erases)
         Assert.Equal(Writes + 2, Device.Writes)
         Assert.Equal(&HFF, Device.Flash(&HC0))
+        Assert.Equal(&HFF, Device.Flash(&H10000))
+        Assert.Equal(&HFF, Device.Flash(&H1EFFF))
         Assert.EndsWith("Write OK", Form.Msgs.Text)
     End Sub
 

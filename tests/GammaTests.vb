@@ -25,6 +25,32 @@ Public Class GammaTests
     End Sub
 
     <Fact>
+    Public Sub GammaTabGivesUpWithNothingAnswering()
+        Dim Form = GammaTab()
+        Device.Silent = True
+        Ui.Click(Form.btnVGNRead)
+        Ui.Click(Form.btnFPGARead)
+        Ui.Click(Form.btnUpdateLUT)
+        Assert.True(Form.btnUpdateLUT.Enabled)
+        Ui.Click(Form.WriteRedGamma)
+        Device.Silent = False
+        Device.Fpga(5) = &H3C
+        Ui.Click(Form.btnFPGARead)
+        Assert.Equal("3C", Form.PanelFPGA.Controls.OfType(Of TextBox).ToList()(5).Text)
+    End Sub
+
+    <Fact>
+    Public Sub ReadVgnWithThePortGoneLeavesTheButtonsEnabled()
+        Dim Form = GammaTab()
+        Ui.Run(Sub()
+                   Form.SerialPort1.Close()
+                   Form.SerialPort1.PortName = "/dev/ttyUSB9"
+               End Sub)
+        Assert.ThrowsAny(Of Exception)(Sub() Ui.Click(Form.btnVGNRead))
+        Assert.True(Form.btnFPGARead.Enabled)
+    End Sub
+
+    <Fact>
     Public Sub ReadVgnShowsTheEightChannels()
         Dim Form = GammaTab()
         Ui.Click(Form.btnVGNRead)
@@ -82,6 +108,9 @@ Public Class GammaTests
         Ui.Click(Form.btnSetSystemGamma)
         Assert.Equal(180, Device.SystemGamma)
         Assert.Equal(Device.Gamma(1, 8), Device.Lut(255))
+        Ui.Run(Sub() Form.txtSystemGamma.Text = "2.6")
+        Ui.Click(Form.btnSetSystemGamma)
+        Assert.Equal(180, Device.SystemGamma)
     End Sub
 
     <Fact>

@@ -6,6 +6,12 @@ Public Class RegisterTests
 
     Private ReadOnly Filespec As String = Path.Combine(Application.StartupPath, "WUXGA.txt")
 
+    'A slider step to NewValue, as the user makes it
+    Private Sub Scroll(ByVal Bar As ScrollBar, ByVal NewValue As Integer)
+        Dim OnScroll = GetType(ScrollBar).GetMethod("OnScroll", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+        OnScroll.Invoke(Bar, {New ScrollEventArgs(ScrollEventType.SmallIncrement, Bar.Value, NewValue)})
+    End Sub
+
     <Fact>
     Public Sub ChoosingThePortShowsItAndEnablesTheButtons()
         Dim Form = Ui.Start()
@@ -40,12 +46,17 @@ Public Class RegisterTests
     End Sub
 
     <Fact>
-    Public Sub ReadWithNothingAnsweringEndsInTheDeviceMessage()
+    Public Sub ReadAndSliderWithNothingAnsweringGiveUp()
         Dim Form = Ui.StartOnPort()
         Device.Silent = True
         Ui.Click(Form.btnReadRegisters)
         Assert.StartsWith("Serial communication or device Issue", Messages.Last())
         Assert.True(Form.btnReadRegisters.Enabled)
+        Ui.Run(Sub() Scroll(Form.scrlBRT1, 100))
+        Device.Silent = False
+        Device.Regs(&H13) = &H40
+        Ui.Click(Form.btnReadBRT)
+        Assert.Equal("64", Form.txtBRT1.Text)
     End Sub
 
     <Fact>
@@ -72,17 +83,20 @@ Public Class RegisterTests
         Assert.Equal(&H40, Form.scrlBRT1.Value)
         Assert.Equal(&H22, Form.scrlBRT2.Value)
         Assert.Equal("34", Form.txtBRT2.Text)
+        Device.Regs(&H14) = &HC8
+        Ui.Click(Form.btnReadBRT)
+        Assert.Equal(127, Form.scrlBRT2.Value)
+        Assert.Equal("200", Form.txtBRT2.Text)
     End Sub
 
     <Fact>
     Public Sub SliderStepsWriteRegisters13hAnd14hAndReadThemBack()
         Dim Form = Ui.StartOnPort()
-        Dim OnScroll = GetType(ScrollBar).GetMethod("OnScroll", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
         Ui.Run(Sub()
                    Form.scrlBRT1.Value = 99
                    Form.scrlBRT2.Value = 49
-                   OnScroll.Invoke(Form.scrlBRT1, {New ScrollEventArgs(ScrollEventType.SmallIncrement, 99, 100)})
-                   OnScroll.Invoke(Form.scrlBRT2, {New ScrollEventArgs(ScrollEventType.SmallIncrement, 49, 50)})
+                   Scroll(Form.scrlBRT1, 100)
+                   Scroll(Form.scrlBRT2, 50)
                End Sub)
         Assert.Equal(100, Device.Regs(&H13))
         Assert.Equal("64", Boxes()(&H13).Text)
@@ -117,10 +131,13 @@ Public Class RegisterTests
             Ui.Click(Form.btnWriteFile)
             Assert.Equal("kept", File.ReadAllText(Filespec))
             Ui.Answer = DialogResult.Yes
-            Ui.Run(Sub() Boxes()(93).Text = "7E")
+            Ui.Run(Sub()
+                       Boxes()(93).Text = "7E"
+                       Form.txtSoftMesg.Text = "note"
+                   End Sub)
             Ui.Click(Form.btnWriteFile)
             Dim Lines = File.ReadAllLines(Filespec)
-            Assert.Equal(94, Lines.Length)
+            Assert.Equal(95, Lines.Length)
             Assert.Equal("04", Lines(0).Trim())
             Assert.Equal("7E", Lines(93).Trim())
         Finally

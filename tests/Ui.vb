@@ -1,6 +1,6 @@
 ' Runs frmMain for the tests as the program starts it, on one UI thread, beside an in-process board
-' stand-in on the board end of the link (WUXGASW_BOARD). The form's modal boxes are answered: a
-' message box gets Answer and its text is kept in Messages, any other dialog is cancelled.
+' stand-in on the board end of the link (WUXGASW_BOARD). The form's modal boxes get Answer: a
+' message box's text is kept in Messages, and OK to the file dialog opens the file name set on it.
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 Public Module Ui
@@ -106,11 +106,14 @@ Public Module Ui
         For Each Dialog As Form In Application.OpenForms.Cast(Of Form).ToList()
             If TypeOf Dialog Is frmMain Then Continue For
             Dim Text = Dialog.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
-            If Text IsNot Nothing Then
-                Messages.Add(Text.GetValue(Dialog))
-                Dialog.DialogResult = Answer
+            If Text IsNot Nothing Then Messages.Add(Text.GetValue(Dialog))
+            If Text Is Nothing And Answer = DialogResult.OK Then
+                'the file dialog: the name the test set is typed in, then Open clicked
+                Dim Field = Function(Name As String) GetType(FileDialog).GetField(Name, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(Form.OpenFileDialog1)
+                CType(Field("fileNameComboBox"), ComboBox).Text = Form.OpenFileDialog1.FileName
+                CType(Field("openSaveButton"), Button).PerformClick()
             Else
-                Dialog.DialogResult = DialogResult.Cancel
+                Dialog.DialogResult = Answer
             End If
         Next
     End Sub

@@ -19,10 +19,6 @@ Public Class Board
 
     Private Port As SerialPort
 
-    'A reply comes no sooner than a board on a 9600-baud line gives it (the frame and the reply
-    'take about 17 ms there, the board its own time): the program sets up its wait after sending.
-    Private Const ReplyDelay As Integer = 40
-
     Public Sub New(ByVal PortName As String)
         Dim i As Integer
         For i = 0 To 255
@@ -75,7 +71,6 @@ Public Class Board
     End Function
 
     Private Sub Reply(ByVal Text As String, ByVal Line As String)
-        Threading.Thread.Sleep(ReplyDelay)
         Port.Write(Text)
         Console.WriteLine(Line)
     End Sub
@@ -156,7 +151,6 @@ Public Class Board
             Case Else
                 Held = "unknown command"
         End Select
-        Threading.Thread.Sleep(ReplyDelay)
         Port.Write(New Byte() {&H43, f(0), CByte(b2), CByte(b3), 0, &HA, &HD}, 0, 7)
         Console.WriteLine("C" & Cmd & " " & BitConverter.ToString(f, 2, 5) & ": " & Held)
     End Sub
