@@ -575,6 +575,7 @@ Partial Public Class frmMain
         If Not IsProductSelected() Then Exit Sub
         Dim TempInt As Integer
         TempInt = e.NewValue
+        If Not SerialPort1.IsOpen Then SerialPort1.Open()
         AccessingSerialPort = True
         ' Register 20 is written and then read back, so the register grid shows what the device
         ' holds rather than what the slider asked for.
@@ -591,6 +592,7 @@ Partial Public Class frmMain
         If Not IsProductSelected() Then Exit Sub
         Dim TempInt As Integer
         TempInt = e.NewValue
+        If Not SerialPort1.IsOpen Then SerialPort1.Open()
         AccessingSerialPort = True
         Call WriteRegister(19, TempInt)
         txtBoxArray(19).Text = ReadRegister(19)
@@ -607,6 +609,7 @@ Partial Public Class frmMain
         HexReturnStr2 = ""
         Dim TempInt1, TempInt2 As Integer
 
+        If Not SerialPort1.IsOpen Then SerialPort1.Open()
         AccessingSerialPort = True
 
         txtBoxArray(19).Text = ReadRegister(19)
