@@ -21,14 +21,6 @@ Public Class BoardTests
     End Sub
 
     <Fact>
-    Public Sub ReadEepromWithNothingAnsweringEndsInTheDeviceMessage()
-        Dim Form = Ui.StartOnPort()
-        Device.Silent = True
-        Ui.Click(Form.btnReadEEPROM)
-        Assert.StartsWith("Serial communication or device Issue", Messages.Last())
-    End Sub
-
-    <Fact>
     Public Sub HiddenEepromWriteIsWhatALaterReadShows()
         Dim Form = Ui.StartOnPort()
         Ui.Run(Sub()
@@ -56,9 +48,11 @@ Public Class BoardTests
     End Sub
 
     <Fact>
-    Public Sub EepromWriteAndA2dGiveUpWithNothingAnswering()
+    Public Sub EepromAndA2dGiveUpWithNothingAnswering()
         Dim Form = Ui.StartOnPort()
         Device.Silent = True
+        Ui.Click(Form.btnReadEEPROM)
+        Assert.StartsWith("Serial communication or device Issue", Messages.Last())
         Ui.Click(Form.A2DReadbtn)
         Ui.Run(Sub() Form.btnEEPROMWrite.Visible = True)
         Ui.Click(Form.btnEEPROMWrite)
