@@ -250,12 +250,12 @@ Partial Public Class frmMain
             ' file that does not load stops.
             If Not LoadHexFile(OpenFileDialog1.FileName) Then Exit Sub
         End With
-        ' btnConnect closes the port when it fails, so it has to be reopened here on the next
-        ' attempt.
+        ' ConnectToBootloader closes the port when it fails, so it has to be reopened here on the
+        ' next attempt.
         If Not SerialPort1.IsOpen Then
             SerialPort1.Open()
         End If
-        isConnected = btnConnect()
+        isConnected = ConnectToBootloader()
         Application.DoEvents()
         If isConnected = False Then
             MsgBox("You must be connected to the bootloader first")
@@ -272,7 +272,7 @@ Partial Public Class frmMain
     ''' more times 60 ms apart, so a board that never answers takes about 25 s and leaves the port
     ''' closed.
     ''' </summary>
-    Private Function btnConnect() As Boolean
+    Private Function ConnectToBootloader() As Boolean
         Dim E(1) As Byte
         Dim R(1) As Byte
         Dim input As String = ""
@@ -550,9 +550,9 @@ BadInputFile:
         ' Example: fields "12" and "34" give &H12 × 256 + &H34 = 4660.
         tempArray = RxString.ToCharArray(6, 2)
         tempArray2 = RxString.ToCharArray(9, 2)
-        LSB = New String(tempArray)
-        MSB = New String(tempArray2)
-        A2Ddata.Text = Hex2Dec(MSB) + Hex2Dec(LSB) * 256
+        MSB = New String(tempArray)
+        LSB = New String(tempArray2)
+        A2Ddata.Text = Hex2Dec(LSB) + Hex2Dec(MSB) * 256
         SerialTransmissionFlag = False
     End Sub
     Private Sub LoadDefaultGamma_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles LoadDefaultGamma.Click
@@ -561,7 +561,7 @@ BadInputFile:
     End Sub
     Private Sub EraseBtn_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles EraseBtn.Click
         If Not SerialPort1.IsOpen Then SerialPort1.Open()
-        If Not btnConnect() Then
+        If Not ConnectToBootloader() Then
             MsgBox("You must be connected to the bootloader first")
             Exit Sub
         End If
@@ -581,7 +581,7 @@ BadInputFile:
             If i = 0 Then
                 ReadRegister(i)
             End If
-            RedGammaArray(i).Text = RGamma(i, 4)
+            RedGammaArray(i).Text = ReadColorGammaRegister(i, 4)
             System.Threading.Thread.Sleep(1)
             Application.DoEvents()
         Next
@@ -602,7 +602,7 @@ BadInputFile:
             If i = 0 Then
                 ReadRegister(i)
             End If
-            GreenGammaArray(i).Text = RGamma(i, 2)
+            GreenGammaArray(i).Text = ReadColorGammaRegister(i, 2)
             System.Threading.Thread.Sleep(1)
             Application.DoEvents()
         Next
@@ -623,7 +623,7 @@ BadInputFile:
             If i = 0 Then
                 ReadRegister(i)
             End If
-            BlueGammaArray(i).Text = RGamma(i, 1)
+            BlueGammaArray(i).Text = ReadColorGammaRegister(i, 1)
             System.Threading.Thread.Sleep(1)
             Application.DoEvents()
         Next
@@ -634,7 +634,7 @@ BadInputFile:
     ''' Sends the "CC0" command for one colour table. Callers pass 4 for red, 2 for green and 1 for
     ''' blue. A request already in progress makes this return at once.
     ''' </summary>
-    Private Sub btnUpdateLUTColor(ByVal tbl As Byte)
+    Private Sub UpdateLUTColor(ByVal tbl As Byte)
         If SerialTransmissionFlag Then
             Exit Sub
         End If
@@ -700,7 +700,7 @@ BadInputFile:
         For i = 0 To 8
             byte1 = Fix(Val(RedGammaArray(i).Text) / 256)
             byte0 = Val(RedGammaArray(i).Text) - byte1 * 256
-            WriteGammaRegister1(i, byte1, byte0, 4)
+            WriteColorGammaRegister(i, byte1, byte0, 4)
             If i = 8 Then
                 System.Threading.Thread.Sleep(100)
             End If
@@ -710,7 +710,7 @@ BadInputFile:
         Next
 
         ' Sent after all 9 points, and after the extra 100 ms pause on the last one.
-        btnUpdateLUTColor(4)
+        UpdateLUTColor(4)
 
         EnableBtns()
     End Sub
@@ -731,7 +731,7 @@ BadInputFile:
         For i = 0 To 8
             byte1 = Fix(Val(GreenGammaArray(i).Text) / 256)
             byte0 = Val(GreenGammaArray(i).Text) - byte1 * 256
-            WriteGammaRegister1(i, byte1, byte0, 2)
+            WriteColorGammaRegister(i, byte1, byte0, 2)
             If i = 8 Then
                 System.Threading.Thread.Sleep(100)
             End If
@@ -740,7 +740,7 @@ BadInputFile:
             Application.DoEvents()
         Next
 
-        btnUpdateLUTColor(2)
+        UpdateLUTColor(2)
 
         EnableBtns()
     End Sub
@@ -759,7 +759,7 @@ BadInputFile:
         For i = 0 To 8
             byte1 = Fix(Val(BlueGammaArray(i).Text) / 256)
             byte0 = Val(BlueGammaArray(i).Text) - byte1 * 256
-            WriteGammaRegister1(i, byte1, byte0, 1)
+            WriteColorGammaRegister(i, byte1, byte0, 1)
             If i = 8 Then
                 System.Threading.Thread.Sleep(100)
             End If
@@ -767,7 +767,7 @@ BadInputFile:
             Application.DoEvents()
         Next
 
-        btnUpdateLUTColor(1)
+        UpdateLUTColor(1)
 
         EnableBtns()
     End Sub
@@ -814,7 +814,7 @@ BadInputFile:
         _100msCounter = 0
         Do Until RxString.Contains("0A 0D")
             Application.DoEvents()
-            ' This wait is much shorter than in btnUpdateLUTColor: only more than 2 ticks.
+            ' This wait is much shorter than in UpdateLUTColor: only more than 2 ticks.
             If _100msCounter > 2 Then
                 Return CheckSerialResponseTime()
             End If
@@ -824,14 +824,14 @@ BadInputFile:
         ReDim tempArray2(1)
         tempArray = RxString.ToCharArray(6, 2)
         tempArray2 = RxString.ToCharArray(9, 2)
-        LSB = New String(tempArray)
-        MSB = New String(tempArray2)
+        MSB = New String(tempArray)
+        LSB = New String(tempArray2)
         ' Example: fields "01" and "F4" give 500.
-        TempString = Hex2Dec(LSB) * 256 + Hex2Dec(MSB)
+        TempString = Hex2Dec(MSB) * 256 + Hex2Dec(LSB)
         SerialTransmissionFlag = False
         Return TempString
     End Function
-    Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button1.Click
+    Private Sub btnReadFullGamma_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnReadFullGamma.Click
         Dim i As Integer
         If Not IsProductSelected() Then
             Exit Sub

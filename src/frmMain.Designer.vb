@@ -98,7 +98,7 @@ Partial Class frmMain
         Me.CalibrateBtn = New System.Windows.Forms.Button
         Me.A2Ddata = New System.Windows.Forms.TextBox
         Me.A2DReadbtn = New System.Windows.Forms.Button
-        Me.Button1 = New System.Windows.Forms.Button
+        Me.btnReadFullGamma = New System.Windows.Forms.Button
         Me.PanelVGN = New System.Windows.Forms.Panel
         Me.Label16 = New System.Windows.Forms.Label
         Me.Label13 = New System.Windows.Forms.Label
@@ -1020,15 +1020,15 @@ Partial Class frmMain
         Me.A2DReadbtn.Text = "Read A2D"
         Me.A2DReadbtn.UseVisualStyleBackColor = True
         '
-        'Button1
+        'btnReadFullGamma
         '
-        Me.Button1.Location = New System.Drawing.Point(243, 569)
-        Me.Button1.Name = "Button1"
-        Me.Button1.Size = New System.Drawing.Size(53, 41)
-        Me.Button1.TabIndex = 30
-        Me.Button1.Text = "Button1"
-        Me.Button1.UseVisualStyleBackColor = True
-        Me.Button1.Visible = False
+        Me.btnReadFullGamma.Location = New System.Drawing.Point(243, 569)
+        Me.btnReadFullGamma.Name = "btnReadFullGamma"
+        Me.btnReadFullGamma.Size = New System.Drawing.Size(53, 41)
+        Me.btnReadFullGamma.TabIndex = 30
+        Me.btnReadFullGamma.Text = "Button1"
+        Me.btnReadFullGamma.UseVisualStyleBackColor = True
+        Me.btnReadFullGamma.Visible = False
         '
         'PanelVGN
         '
@@ -1080,7 +1080,7 @@ Partial Class frmMain
         Me.AutoScaleDimensions = New System.Drawing.SizeF(6.0!, 13.0!)
         Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font
         Me.ClientSize = New System.Drawing.Size(997, 629)
-        Me.Controls.Add(Me.Button1)
+        Me.Controls.Add(Me.btnReadFullGamma)
         Me.Controls.Add(Me.A2Ddata)
         Me.Controls.Add(Me.A2DReadbtn)
         Me.Controls.Add(Me.TempCalibration)

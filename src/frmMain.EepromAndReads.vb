@@ -814,7 +814,7 @@ Partial Public Class frmMain
 
     ' function implies Hex value argument.
     ' convert greeen gamma into decimal from Hex and return the result
-    Private Function RGamma(ByVal RegAddr As Integer, tbl As Integer) As String
+    Private Function ReadColorGammaRegister(ByVal RegAddr As Integer, tbl As Integer) As String
         ' Same request and decoding as ReadGammaRegister, except that Mtxt(4) carries tbl, which
         ' must fit in a Byte.
         Dim regval As String

@@ -8,7 +8,7 @@ Partial Public Class frmMain
     ''' End stops the whole process at once, including any read loop still pumping DoEvents or a
     ''' serial port left open.
     ''' </summary>
-    Private Sub frmMain_unLoad(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.FormClosed
+    Private Sub frmMain_FormClosed(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.FormClosed
 
         End
 
@@ -667,12 +667,12 @@ Partial Public Class frmMain
     ''' if another transfer is in progress or the address is outside 0 to 255.
     ''' </summary>
     Private Function ReadVGNRegister(ByVal RegAddr As Integer) As String
-        Dim Chars_0(0 To 1) As Char
-        Dim Str_0 As String
-        Dim Value_0 As String
+        Dim HighChars(0 To 1) As Char
+        Dim HighByte As String
+        Dim Value As String
 
-        Dim Chars_1(0 To 1) As Char
-        Dim Str_1 As String
+        Dim LowChars(0 To 1) As Char
+        Dim LowByte As String
 
         ' DoEvents lets other clicks run during the wait. This flag stops a second transfer from
         ' starting and overwriting RxString or ExpectedByteCount.
@@ -691,22 +691,22 @@ Partial Public Class frmMain
         SerialTransmissionFlag = True
         ' DataReceived ignores replies shorter than 7 bytes.
         ExpectedByteCount = 7
-        Dim SwHeader(9) As Byte
+        Dim TxArray(9) As Byte
 
         ' The frame is "CAO", the address byte, three zero bytes, then LF and CR.
-        SwHeader(0) = Asc("C")
-        SwHeader(1) = Asc("A")
-        SwHeader(2) = Asc("O")
-        SwHeader(3) = CByte(RegAddr)
-        SwHeader(4) = CByte(0)
-        SwHeader(5) = CByte(0)
-        SwHeader(6) = CByte(0)
-        SwHeader(7) = 10
-        SwHeader(8) = 13
+        TxArray(0) = Asc("C")
+        TxArray(1) = Asc("A")
+        TxArray(2) = Asc("O")
+        TxArray(3) = CByte(RegAddr)
+        TxArray(4) = CByte(0)
+        TxArray(5) = CByte(0)
+        TxArray(6) = CByte(0)
+        TxArray(7) = 10
+        TxArray(8) = 13
 
         RxString = ""
         ' The buffer holds ten bytes, but only the first nine are sent.
-        SerialPort1.Write(SwHeader, 0, 9)
+        SerialPort1.Write(TxArray, 0, 9)
 
         System.Windows.Forms.Application.DoEvents()
 
@@ -721,19 +721,19 @@ Partial Public Class frmMain
 
         ' The value comes from byte 2, characters 6 and 7, and byte 3, characters 9 and 10. The
         ' reply must be at least 4 bytes long.
-        Chars_0 = RxString.ToCharArray(6, 2)
-        Chars_1 = RxString.ToCharArray(9, 2)
+        HighChars = RxString.ToCharArray(6, 2)
+        LowChars = RxString.ToCharArray(9, 2)
 
-        Str_0 = New String(Chars_0)
-        Str_1 = New String(Chars_1)
+        HighByte = New String(HighChars)
+        LowByte = New String(LowChars)
 
         ' Byte 2 is the high byte and byte 3 the low byte. For example "01" and "2C" give 1 * 256
         ' + 44 = 300.
-        Value_0 = CStr(Hex2Dec(Str_1) + Hex2Dec(Str_0) * 256)
+        Value = CStr(Hex2Dec(LowByte) + Hex2Dec(HighByte) * 256)
 
         ' Here, or in CheckSerialResponseTime on a timeout, the flag is reset.
         SerialTransmissionFlag = False
-        Return Value_0
+        Return Value
 
     End Function
 

@@ -165,7 +165,7 @@ Partial Public Class frmMain
     ''' This is the same frame as WriteGammaRegister with tbl added in byte 6. tbl is not range
     ''' checked, so any value outside 0 to 255 makes CByte throw OverflowException.
     ''' </summary>
-    Private Function WriteGammaRegister1(ByVal RegAddr As Integer, ByVal data1 As Integer, ByVal data2 As Integer, ByVal tbl As Integer) As String
+    Private Function WriteColorGammaRegister(ByVal RegAddr As Integer, ByVal data1 As Integer, ByVal data2 As Integer, ByVal tbl As Integer) As String
         If SerialTransmissionFlag Then Return ""
         'second 2 params decide the length of the response expected
         If data1 > 255 Then Return ""
@@ -196,7 +196,7 @@ Partial Public Class frmMain
         Dim RxValue As String
         RxValueStr = RxString.ToCharArray(6, 2)
         RxValue = New String(RxValueStr)
-        WriteGammaRegister1 = RxValue
+        WriteColorGammaRegister = RxValue
         SerialTransmissionFlag = False
     End Function
 
@@ -808,9 +808,9 @@ Partial Public Class frmMain
         Dim bytCount As Byte
         Dim TXPROG(3) As Byte
         If Not SerialPort1.IsOpen Then SerialPort1.Open()
-        Connected = btnConnect()
+        Connected = ConnectToBootloader()
         Application.DoEvents()
-        ' Reading stops here unless btnConnect returns True.
+        ' Reading stops here unless ConnectToBootloader returns True.
         If Not Connected Then
             MsgBox("You must be connected to the bootloader first")
             Exit Sub

@@ -11,7 +11,7 @@ Partial Public Class frmMain
     Friend WithEvents ReadBlueGamma As System.Windows.Forms.Button
     Friend WithEvents ReadGreenGamma As System.Windows.Forms.Button
     Friend WithEvents ReadRedGamma As System.Windows.Forms.Button
-    Friend WithEvents Button1 As System.Windows.Forms.Button
+    Friend WithEvents btnReadFullGamma As System.Windows.Forms.Button
     Friend WithEvents PanelVGN As System.Windows.Forms.Panel
     Friend WithEvents btnVGNRead As System.Windows.Forms.Button
     Friend WithEvents Label14 As System.Windows.Forms.Label

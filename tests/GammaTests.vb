@@ -138,10 +138,10 @@ Public Class GammaTests
     End Sub
 
     <Fact>
-    Public Sub HiddenButton1ListsTheFullGamma()
+    Public Sub HiddenReadFullGammaButtonListsEveryAddress()
         Dim Form = GammaTab()
-        Ui.Run(Sub() Form.Button1.Visible = True)
-        Ui.Click(Form.Button1)
+        Ui.Run(Sub() Form.btnReadFullGamma.Visible = True)
+        Ui.Click(Form.btnReadFullGamma)
         Dim Lines = Form.txtSoftMesg.Text.Split({vbCrLf}, StringSplitOptions.None)
         Assert.Equal(257, Lines.Length)
         Assert.Equal(CStr(Device.Lut(200)), Lines(200))
