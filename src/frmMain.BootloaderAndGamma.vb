@@ -273,8 +273,6 @@ Partial Public Class frmMain
     ''' closed.
     ''' </summary>
     Private Function ConnectToBootloader() As Boolean
-        Dim E(1) As Byte
-        Dim R(1) As Byte
         Dim input As String = ""
         Dim found As Boolean = False
         Dim status As Boolean
@@ -327,7 +325,7 @@ Partial Public Class frmMain
     ''' 4 are used, and other types are skipped. The result is False when the file does not load.
     ''' </summary>
     Public Function LoadHexFile(ByVal name As String) As Boolean
-        Dim F As Long
+        Dim FileNumber As Integer
         Dim address As Long
         Dim i As Long
         Dim mem_upper As Long
@@ -338,17 +336,17 @@ Partial Public Class frmMain
         Next
         ' Open the file and read it line by line.
         On Error GoTo BadInput
-        F = FreeFile
-        FileOpen(CInt(F), name, OpenMode.Input)
+        FileNumber = FreeFile
+        FileOpen(FileNumber, name, OpenMode.Input)
         On Error GoTo BadInput
         ' From here on, any runtime error jumps to BadInputFile.
         On Error GoTo BadInputFile
 
-        Do While Not EOF(CInt(F))
+        Do While Not EOF(FileNumber)
             ' Get the next line.
             Dim txt As String
             Dim Txt1 As String
-            txt = LineInput(CInt(F))
+            txt = LineInput(FileNumber)
 
             ' Verify that this line is a record.
             If LSet(txt, 1) <> ":" Then GoTo BadInputFile
@@ -399,7 +397,7 @@ Partial Public Class frmMain
         Loop
 
 
-        FileClose(CInt(F))
+        FileClose(FileNumber)
         Return True
 
 BadInput:
@@ -409,7 +407,7 @@ BadInput:
 
 
 BadInputFile:
-        FileClose(CInt(F))
+        FileClose(FileNumber)
         MsgBox("Error loading hex file")
     End Function
     ''' <summary>
@@ -545,8 +543,6 @@ BadInputFile:
             End If
         Loop
 
-        ReDim tempArray(1)
-        ReDim tempArray2(1)
         ' Example: fields "12" and "34" give &H12 × 256 + &H34 = 4660.
         tempArray = RxString.ToCharArray(6, 2)
         tempArray2 = RxString.ToCharArray(9, 2)
@@ -646,8 +642,6 @@ BadInputFile:
         End If
         SerialTransmissionFlag = True
         DisableBtns()
-        Dim TempString As String
-        Dim tempArray() As Char
         ExpectedByteCount = 7
 
         Dim TxArray(9) As Byte
@@ -675,10 +669,6 @@ BadInputFile:
                 Exit Sub
             End If
         Loop
-
-        ReDim tempArray(1)
-        tempArray = RxString.ToCharArray(6, 2)
-        TempString = New String(tempArray)
 
         EnableBtns()
         SerialTransmissionFlag = False
@@ -820,8 +810,6 @@ BadInputFile:
             End If
         Loop
 
-        ReDim tempArray(1)
-        ReDim tempArray2(1)
         tempArray = RxString.ToCharArray(6, 2)
         tempArray2 = RxString.ToCharArray(9, 2)
         MSB = New String(tempArray)

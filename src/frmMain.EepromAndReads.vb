@@ -26,7 +26,7 @@ Partial Public Class frmMain
             If y = 0 Then
                 ' Address 0 is read once extra, and the result is overwritten by the read just
                 ' below. This matches the discarded first pass in btnReadRegisters.
-                input = Chr((ReadOLEDSerial(y)))
+                input = Chr(ReadOLEDSerial(y))
             End If
 
             'Read Serial Number
@@ -34,7 +34,7 @@ Partial Public Class frmMain
                 ' Addresses 0 to 4 hold the five serial characters, 5 to 10 the six lot
                 ' characters, and 11 to 14 the four wafer characters. checkValidSerialInfo expects
                 ' these lengths.
-                input = Chr((ReadOLEDSerial(y)))
+                input = Chr(ReadOLEDSerial(y))
                 txtNumSerial.Text += input
                 Msgs.Text = Msgs.Text & y & "  SN: " & input & vbCrLf
             End If
@@ -42,14 +42,14 @@ Partial Public Class frmMain
 
             'Read Lot Number
             If y > 4 And y < 11 Then
-                input = Chr((ReadOLEDSerial(y)))
+                input = Chr(ReadOLEDSerial(y))
                 txtNumLot.Text += input
                 Msgs.Text = Msgs.Text & y & "  LOT: " & input & vbCrLf
             End If
 
             'Read Wafer Number
             If y > 10 And y < 15 Then
-                input = Chr((ReadOLEDSerial(y)))
+                input = Chr(ReadOLEDSerial(y))
                 txtNumWafer.Text += input
                 Msgs.Text = Msgs.Text & y & "  WAFER: " & input & vbCrLf
             End If
@@ -137,7 +137,7 @@ Partial Public Class frmMain
             txtBoxArray(i).BackColor = Color.GreenYellow
         End If
 
-        If i = 93 Then
+        If i = RegistersCount Then
             If lastcolor = False Then
                 lastcolor = True
             Else
@@ -582,8 +582,6 @@ Partial Public Class frmMain
         If SerialPort1.IsOpen = False Then SerialPort1.Open()
         DisableBtns()
 
-        Dim regData(RegistersCount) As String
-
         SerialPort1.DiscardOutBuffer() 'discard any existing data in output buffer
 
         For i As Integer = &H0 To RegistersCount
@@ -605,7 +603,7 @@ Partial Public Class frmMain
                 Exit For
             End If
 
-            regData(i) = WriteRegister(i, Hex2Dec(txtBoxArray(i).Text))
+            WriteRegister(i, Hex2Dec(txtBoxArray(i).Text))
             txtBoxChangeBackColor(i)
         Next
 
@@ -643,7 +641,6 @@ Partial Public Class frmMain
 
     Private Function ReadRegister(ByVal RegAddr As Integer) As String
         Dim regdatatext As String
-        Dim regval As String
 
         Dim Mtxt(9) As Byte
         ' DoEvents in the wait loop below lets other button handlers run while a reply is pending.
@@ -697,16 +694,13 @@ Partial Public Class frmMain
 
         regdatatext = New String(buffer) 'Set the value to a string
 
-        regval = regdatatext
-
         SerialTransmissionFlag = False
 
-        Return regval
+        Return regdatatext
     End Function
 
     Private Function ReadFPGARegister(ByVal RegAddr As Integer) As String
         Dim regdatatext As String
-        Dim regval As String
 
         Dim Mtxt(9) As Byte
         If SerialTransmissionFlag = True Then
@@ -748,11 +742,9 @@ Partial Public Class frmMain
 
         regdatatext = New String(buffer) 'Set the value to a string
 
-        regval = regdatatext
-
         SerialTransmissionFlag = False
 
-        Return regval
+        Return regdatatext
     End Function
 
     Private Function ReadGammaRegister(ByVal RegAddr As Integer) As String
@@ -916,7 +908,6 @@ Partial Public Class frmMain
     End Sub
 
     Private Sub WriteSystemGamma()
-        Dim regdatatext As String
         Dim regrequest As Integer
 
         Dim Mtxt(9) As Byte   'command
@@ -957,17 +948,11 @@ Partial Public Class frmMain
             End If
         End While
 
-        Dim buffer(1) As Char 'Create a buffer to hold the value we need
-        buffer = RxString.ToCharArray(6, 2) 'Read the value out of the RxData
-
-        regdatatext = New String(buffer) 'Set the value to a string
-
         SerialTransmissionFlag = False
     End Sub
 
     Private Function ReadOLEDEEPROM(ByVal RegAddr As Integer) As String
         Dim regdatatext As String
-        Dim regval As String
 
         Dim Mtxt(9) As Byte
         If SerialTransmissionFlag = True Then
@@ -1008,11 +993,9 @@ Partial Public Class frmMain
 
         regdatatext = New String(buffer) 'Set the value to a string
 
-        regval = regdatatext
-
         SerialTransmissionFlag = False
 
-        Return regval
+        Return regdatatext
     End Function
 
 End Class

@@ -142,8 +142,6 @@ Partial Public Class frmMain
 
         Dim i As Integer
 
-        RegistersCount = RegistersCount
-
         For i = 0 To RegistersCount
             lblArray(i).Text = ""
             If i < 16 Then
@@ -151,7 +149,7 @@ Partial Public Class frmMain
                 ' example 5 gives "05h: " and 26 gives "1Ah: ".
                 lblArray(i).Text = "0" & i.ToString("X") & "h: "
             Else
-                lblArray(i).Text = "" & i.ToString("X") & "h: "
+                lblArray(i).Text = i.ToString("X") & "h: "
             End If
             System.Windows.Forms.Application.DoEvents()
         Next
@@ -179,7 +177,7 @@ Partial Public Class frmMain
             If i < 16 Then
                 lblVGNArray(i).Text = "0" & i.ToString("X") & "h: "
             Else
-                lblVGNArray(i).Text = "" & i.ToString("X") & "h: "
+                lblVGNArray(i).Text = i.ToString("X") & "h: "
             End If
 
             'create new columns if labels don't fit in panel
@@ -249,7 +247,7 @@ Partial Public Class frmMain
             If i < 16 Then
                 lblArray(i).Text = "0" & i.ToString("X") & "h: "
             Else
-                lblArray(i).Text = "" & i.ToString("X") & "h: "
+                lblArray(i).Text = i.ToString("X") & "h: "
             End If
             ' Mono sizes an AutoSize label only once it has a parent: the columns below need its
             ' width now.
@@ -322,7 +320,7 @@ Partial Public Class frmMain
             If i < 16 Then
                 lblFPGAArray(i).Text = "0" & i.ToString("X") & "h: "
             Else
-                lblFPGAArray(i).Text = "" & i.ToString("X") & "h: "
+                lblFPGAArray(i).Text = i.ToString("X") & "h: "
             End If
 
             'create new columns if labels don't fit in panel
@@ -390,7 +388,7 @@ Partial Public Class frmMain
             RlblGammaArray(i).Width = 90
             RlblGammaArray(i).Height = 20
             RlblGammaArray(i).AutoSize = True
-            RlblGammaArray(i).Text = "Red " & i.ToString("X") & ""
+            RlblGammaArray(i).Text = "Red " & i.ToString("X")
 
             'create new columns if labels don't fit in panel
             If MaxTop > 420 Then
@@ -446,7 +444,7 @@ Partial Public Class frmMain
             GlblGammaArray(i).Width = 90
             GlblGammaArray(i).Height = 20
             GlblGammaArray(i).AutoSize = True
-            GlblGammaArray(i).Text = "Green " & i.ToString("X") & ""
+            GlblGammaArray(i).Text = "Green " & i.ToString("X")
 
             'create new columns if labels don't fit in panel
             If MaxTop > 420 Then
@@ -501,7 +499,7 @@ Partial Public Class frmMain
             BlblGammaArray(i).Width = 90
             BlblGammaArray(i).Height = 20
             BlblGammaArray(i).AutoSize = True
-            BlblGammaArray(i).Text = "Blue " & i.ToString("X") & ""
+            BlblGammaArray(i).Text = "Blue " & i.ToString("X")
 
             'create new columns if labels don't fit in panel
             If MaxTop > 420 Then
@@ -588,7 +586,7 @@ Partial Public Class frmMain
 
     Private Sub ReceivedByte(ByVal [text] As String)
 
-        rtbReceived.Text = [text].ToString
+        rtbReceived.Text = [text]
 
     End Sub
 
@@ -698,9 +696,9 @@ Partial Public Class frmMain
         TxArray(1) = Asc("A")
         TxArray(2) = Asc("O")
         TxArray(3) = CByte(RegAddr)
-        TxArray(4) = CByte(0)
-        TxArray(5) = CByte(0)
-        TxArray(6) = CByte(0)
+        TxArray(4) = 0
+        TxArray(5) = 0
+        TxArray(6) = 0
         TxArray(7) = 10
         TxArray(8) = 13
 

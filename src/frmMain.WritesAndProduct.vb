@@ -27,7 +27,7 @@ Partial Public Class frmMain
         ' This waits until RxString holds the reply terminator as the text "0A 0D". tmr100ms
         ' advances _100msCounter, so a value above 2 means the third tick since the reset just
         ' above.
-        While Not RxString.Contains(CType("0A 0D", String))
+        While Not RxString.Contains("0A 0D")
             Application.DoEvents()
             If _100msCounter > 2 Then
                 Return Hex2Dec(CheckSerialResponseTime())
@@ -72,7 +72,7 @@ Partial Public Class frmMain
         Application.DoEvents()
         _100msCounter = 0
         ' This loop polls every 10 ms until the terminator appears or _100msCounter passes 2.
-        While Not RxString.Contains(CType("0A 0D", String))
+        While Not RxString.Contains("0A 0D")
             Application.DoEvents()
             System.Threading.Thread.Sleep(10)
             If _100msCounter > 2 Then Return CheckSerialResponseTime()
@@ -109,7 +109,7 @@ Partial Public Class frmMain
         SerialPort1.Write(MyCommand, 0, 9)
         Application.DoEvents()
         _100msCounter = 0
-        While Not RxString.Contains(CType("0A 0D", String))
+        While Not RxString.Contains("0A 0D")
             Application.DoEvents()
             If _100msCounter > 2 Then Return CheckSerialResponseTime()
         End While
@@ -149,7 +149,7 @@ Partial Public Class frmMain
         SerialPort1.Write(MyCommand, 0, 9)
         Application.DoEvents()
         _100msCounter = 0
-        While Not RxString.Contains(CType("0A 0D", String))
+        While Not RxString.Contains("0A 0D")
             Application.DoEvents()
             If _100msCounter > 2 Then Return CheckSerialResponseTime()
         End While
@@ -188,7 +188,7 @@ Partial Public Class frmMain
         SerialPort1.Write(MyCommand, 0, 9)
         Application.DoEvents()
         _100msCounter = 0
-        While Not RxString.Contains(CType("0A 0D", String))
+        While Not RxString.Contains("0A 0D")
             Application.DoEvents()
             If _100msCounter > 2 Then Return CheckSerialResponseTime()
         End While
@@ -221,7 +221,7 @@ Partial Public Class frmMain
         SerialPort1.Write(MyCommand, 0, 9)
         Application.DoEvents()
         _100msCounter = 0
-        While Not RxString.Contains(CType("0A 0D", String))
+        While Not RxString.Contains("0A 0D")
             Application.DoEvents()
             ' The LUT update gets a much longer wait than a register write: more than 60 ticks of
             ' tmr100ms instead of more than 2.
@@ -231,10 +231,6 @@ Partial Public Class frmMain
                 Exit Sub
             End If
         End While
-        Dim RxValueStr(1) As Char
-        Dim RxValue As String
-        RxValueStr = RxString.ToCharArray(6, 2)
-        RxValue = New String(RxValueStr)
         EnableBtns()
         SerialTransmissionFlag = False
     End Sub
@@ -603,10 +599,6 @@ Partial Public Class frmMain
     Private Sub btnReadBRT_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnReadBRT.Click
         If AccessingSerialPort Then Exit Sub
         If Not IsProductSelected() Then Exit Sub
-        Dim HexReturnStr1 As String
-        HexReturnStr1 = ""
-        Dim HexReturnStr2 As String
-        HexReturnStr2 = ""
         Dim TempInt1, TempInt2 As Integer
 
         If Not SerialPort1.IsOpen Then SerialPort1.Open()
@@ -641,18 +633,14 @@ Partial Public Class frmMain
         If Not IsProductSelected() Then Exit Sub
         If Not SerialPort1.IsOpen Then SerialPort1.Open()
         DisableBtns()
-        Dim j As Integer
-        Dim TempReturnStr(RegistersCount) As String
-
-        j = 0
         ' Each press toggles between writing 03 and 00 to register 2. ScanDirection records which
         ' value goes out next.
         If ScanDirection = 0 Then
             ScanDirection = 1
-            TempReturnStr(j) = WriteRegister(2, Hex2Dec("03"))
+            WriteRegister(2, &H3)
         Else
             ScanDirection = 0
-            TempReturnStr(j) = WriteRegister(2, Hex2Dec("00"))
+            WriteRegister(2, &H0)
         End If
 
 
@@ -670,7 +658,6 @@ Partial Public Class frmMain
         Dim DirInf As IO.DirectoryInfo
         Dim DirName As String
 
-        DirName = ""
         DirName = Application.StartupPath & "\"
         DirInf = New IO.DirectoryInfo(DirName)
 
@@ -684,7 +671,6 @@ Partial Public Class frmMain
         Dim RegValuesArray() As String
         Dim j As Integer
 
-        Filespec = ""
         Filespec = Application.StartupPath & "\" & DUT & ".txt"
         If Not File.Exists(Filespec) Then
             MessageBox.Show("Defaults file does not exist. Save to file for a custom set of default values.")
@@ -696,7 +682,7 @@ Partial Public Class frmMain
         ' Each entry ends in CR LF, so splitting on CR leaves a leading LF on every piece after
         ' the first. Trim removes it. The file must hold at least RegistersCount + 1 entries, or
         ' the loop indexes past the array.
-        RegValuesArray = Filecontents.Split(CType(Char.ConvertFromUtf32(13), Char))
+        RegValuesArray = Filecontents.Split(ControlChars.Cr)
         For j = 0 To RegistersCount
             txtBoxArray(j).Text = RegValuesArray(j).Trim
             Sleep(1)
@@ -714,7 +700,6 @@ Partial Public Class frmMain
         Response = MessageBox.Show("Are you sure about changing default registers?", "Important Question", MessageBoxButtons.YesNo)
         If Response = DialogResult.No Then Exit Sub
 
-        Filespec = ""
         Filespec = Application.StartupPath & "\" & DUT & ".txt"
 
         Filecontents = ""
@@ -722,7 +707,7 @@ Partial Public Class frmMain
         For j = 0 To RegistersCount
             ' Each value is followed by CR LF, which matches the split-and-trim done by
             ' btnOpenDefaultsFile_Click.
-            Filecontents += txtBoxArray(j).Text & Char.ConvertFromUtf32(13) & Char.ConvertFromUtf32(10)
+            Filecontents += txtBoxArray(j).Text & vbCrLf
             Sleep(1)
             Application.DoEvents()
         Next
